@@ -392,7 +392,7 @@ Public NotInheritable Class KretaNet
 			sCar= Mid$(sData, i, 1)
 			' An STX always restarts the buffer, dropping any partial frame. The buffer is not
 			' cleared after ETX, so the next STX is what resets it.
-			If sCar = Chr$(ITSERIE) Then
+			If sCar = Chr(ITSERIE) Then
 				'esto puede pasar si se ha perdido algun byte
 				'en la transmision; si es asi, machacamos
 				'cualquier trama que pudiera estar en proceso.
@@ -404,7 +404,7 @@ Public NotInheritable Class KretaNet
 
 			' The ETX is appended before parsing, and SepExtraData strips it as the last
 			' character.
-			If sCar = Chr$(FTSERIE) Then
+			If sCar = Chr(FTSERIE) Then
 				SepExtraData(m_sRxCOM)
 			End If
 		Next
@@ -419,12 +419,12 @@ Public NotInheritable Class KretaNet
 		For i = 1 To Len(sData)
 			sCar= Mid$(sData, i, 1)
 			' Same framing as the serial handler: STX restarts, ETX parses.
-			If sCar = Chr$(ITSERIE) Then
+			If sCar = Chr(ITSERIE) Then
 				m_sRxTCP = sCar
 			Else
 				m_sRxTCP = m_sRxTCP & sCar
 			End If
-			If sCar = Chr$(FTSERIE) Then
+			If sCar = Chr(FTSERIE) Then
 				SepExtraData(m_sRxTCP)
 			End If
 		Next
@@ -467,10 +467,10 @@ Public NotInheritable Class KretaNet
 			' Stream frames carry the ETB as hex text, so no ETB byte can be mistaken for STX or
 			' ETX by the byte scanners. A UDP datagram is handed over whole and never scanned, so
 			' raw ETB bytes follow an extra "&b" marker.
-			sLongETB = Chr$(CHAR_ETB)
+			sLongETB = Chr(CHAR_ETB)
 		Else
 			sEtbGCRNew = True
-			sLongETB = Chr$(CHAR_ETB) & "&b"
+			sLongETB = Chr(CHAR_ETB) & "&b"
 		End If
 
 		If Len(sTrama) < 2 Then Exit Sub
@@ -532,7 +532,7 @@ Public NotInheritable Class KretaNet
 		sETBAux = ""
 		' An empty ETB sends a plain STX, GCR, ETX frame with no length field.
 		If sETB = "" Then
-			GeneraTrama = Chr$(ITSERIE) & sGCR & Chr$(FTSERIE)
+			GeneraTrama = Chr(ITSERIE) & sGCR & Chr(FTSERIE)
 		Else
 			If m_iPortType = PORT_COM or m_iPortType = PORT_TCP then
 				sETBAux = Bin2Hex(sETB)
@@ -541,13 +541,13 @@ Public NotInheritable Class KretaNet
 				' The CRC covers the 4-digit length plus the hex data, not the GCR. The receiver
 				' reads the length field as exactly four hex digits.
 				strCRC=ETB_CalcCRC(sLonETB & sETBAux)
-				GeneraTrama = Chr$(ITSERIE) & sGCR & Chr$(CHAR_ETB) & sLonETB & sETBAux & strCRC & Chr$(FTSERIE)
+				GeneraTrama = Chr(ITSERIE) & sGCR & Chr(CHAR_ETB) & sLonETB & sETBAux & strCRC & Chr(FTSERIE)
 			Else
 				sETBAux = sETB
 				iLonETB = Len(sETBAux)
 				' For UDP the length is sent as two raw bytes, and the ETB itself goes unencoded.
 				sLonETB =Hex2Bin(Hex4(iLonETB))
-                GeneraTrama = Chr$(ITSERIE) & sGCR & Chr$(CHAR_ETB) & "&b" & sLonETB & sETBAux & Chr$(FTSERIE)
+                GeneraTrama = Chr(ITSERIE) & sGCR & Chr(CHAR_ETB) & "&b" & sLonETB & sETBAux & Chr(FTSERIE)
 			End If
 		End If
 	End Function
