@@ -1,4 +1,4 @@
-Module FP
+Public Module FP
 
     ' VER 2.1 6/6/06 : add _HD for (HD) series
     Public Const strMOD_FP_VER As String = "VER 2.1 6/6/06"
