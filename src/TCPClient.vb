@@ -116,6 +116,8 @@ Public Class TCPClient
                 ' The buffer holds 11001 bytes, because VB array bounds are inclusive.
                 ReDim bytDatosRecibidos(m_iMaxLonDatagrama)
                 iNumBytesRebut = m_oStream.Read(bytDatosRecibidos, 0, bytDatosRecibidos.Length)
+                ' Read returns 0 when the peer has closed the connection.
+                If iNumBytesRebut = 0 Then Exit Do
                 If iNumBytesRebut > 0 Then
                     ' Mid counts characters, so it matches the bytes read only when the code page
                     ' uses one byte per character.

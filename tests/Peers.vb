@@ -1,0 +1,71 @@
+
+''' <summary>
+''' The device end of the network tests, on 127.0.0.1 only: a TCP listener and its accepted
+''' client, or a UDP socket. Text maps to bytes through Encoding.Default, as in the library.
+''' </summary>
+Module Peers
+
+    Public ReadOnly STX As String = Chr(2)
+    Public ReadOnly ETX As String = Chr(3)
+
+    Function Listen() As Sockets.TcpListener
+        Dim oListener As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        oListener.Start()
+        Return oListener
+    End Function
+
+    Function PortOf(ByVal oListener As Sockets.TcpListener) As Integer
+        Return CType(oListener.LocalEndpoint, IPEndPoint).Port
+    End Function
+
+    Function PortOf(ByVal oUdp As Sockets.UdpClient) As Integer
+        Return CType(oUdp.Client.LocalEndPoint, IPEndPoint).Port
+    End Function
+
+    Function Accept(ByVal oListener As Sockets.TcpListener) As Sockets.TcpClient
+        Assert.True(WaitUntil(Function() oListener.Pending()))
+        Dim oClient = oListener.AcceptTcpClient()
+        oClient.ReceiveTimeout = 5000
+        Return oClient
+    End Function
+
+    ''' <summary>Reads up to and including the next ETX.</summary>
+    Function ReadFrame(ByVal oClient As Sockets.TcpClient) As String
+        Dim sFrame As String = ""
+        Dim iByte As Integer
+        Do
+            iByte = oClient.GetStream().ReadByte()
+            If iByte < 0 Then Exit Do
+            sFrame &= Text.Encoding.Default.GetString({CByte(iByte)})
+        Loop Until iByte = 3
+        Return sFrame
+    End Function
+
+    Sub Send(ByVal oClient As Sockets.TcpClient, ByVal sData As String)
+        Dim bytData = Text.Encoding.Default.GetBytes(sData)
+        oClient.GetStream().Write(bytData, 0, bytData.Length)
+    End Sub
+
+    Function NewUdp() As Sockets.UdpClient
+        Dim oUdp As New Sockets.UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+        oUdp.Client.ReceiveTimeout = 5000
+        Return oUdp
+    End Function
+
+    ''' <summary>A UDP port that was free a moment ago.</summary>
+    Function FreeUdpPort() As Integer
+        Using oUdp = NewUdp()
+            Return PortOf(oUdp)
+        End Using
+    End Function
+
+    Function Receive(ByVal oUdp As Sockets.UdpClient, Optional ByRef oFrom As IPEndPoint = Nothing) As String
+        Return Text.Encoding.Default.GetString(oUdp.Receive(oFrom))
+    End Function
+
+    Sub SendTo(ByVal oUdp As Sockets.UdpClient, ByVal sData As String, ByVal oTo As IPEndPoint)
+        Dim bytData = Text.Encoding.Default.GetBytes(sData)
+        oUdp.Send(bytData, bytData.Length, oTo)
+    End Sub
+
+End Module

@@ -1,0 +1,49 @@
+Public Class TransportTests
+
+    <Fact>
+    Public Sub TCPClientSendsAndReceives()
+        Dim oListener = Listen()
+        Dim oClient As New TCPClient
+        Dim oGot As New ConcurrentQueue(Of String)
+        AddHandler oClient.DataReceived, Sub(s) oGot.Enqueue(s)
+        Try
+            Assert.Equal(1, oClient.SendData("x"))
+            Assert.Equal(252, oClient.Connect("", 1, 0))
+            Assert.Equal(0, oClient.Connect("127.0.0.1", PortOf(oListener), 0))
+            Using oPeer = Accept(oListener)
+                Assert.Equal(0, oClient.SendData("hello" & Chr(&HE9) & ETX))
+                Assert.Equal("hello" & Chr(&HE9) & ETX, ReadFrame(oPeer))
+                Send(oPeer, "world")
+                Assert.True(WaitUntil(Function() String.Concat(oGot) = "world"))
+                Assert.Equal(0, oClient.Disconnect())
+            End Using
+        Finally
+            oListener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UDPClientSendsAndReceivesPerDatagram()
+        Dim oClient As New UDPClient
+        Dim oGot As New ConcurrentQueue(Of String)
+        AddHandler oClient.DataReceived, Sub(s) oGot.Enqueue(s)
+        Using oPeer = NewUdp(), oOther = NewUdp()
+            Assert.Equal(1, oClient.SendData("x"))
+            Assert.Equal(252, oClient.Connect("", 1, 0))
+            Assert.Equal(0, oClient.Connect("127.0.0.1", PortOf(oPeer), 0))
+            Assert.Equal(251, oClient.Connect("127.0.0.1", PortOf(oPeer), 0))
+            Dim oFrom As IPEndPoint = Nothing
+            Assert.Equal(0, oClient.SendData("one"))
+            Assert.Equal("one", Receive(oPeer, oFrom))
+            Assert.Equal(0, oClient.SendData("two", "127.0.0.1", PortOf(oOther)))
+            Assert.Equal("two", Receive(oOther))
+            SendTo(oPeer, "a", oFrom)
+            SendTo(oPeer, "b" & Chr(&HE9), oFrom)
+            Assert.True(WaitUntil(Function() oGot.Count = 2))
+            Assert.Equal({"a", "b" & Chr(&HE9)}, oGot.ToArray())
+            Assert.Equal(0, oClient.Disconnect())
+            Assert.False(oClient.IsOpen())
+        End Using
+    End Sub
+
+End Class
