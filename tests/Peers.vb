@@ -41,6 +41,11 @@ Module Peers
         Return sFrame
     End Function
 
+    ''' <summary>A KSP frame as it travels over TCP: STX, frame, its CRC, ETX.</summary>
+    Function Framed(ByVal sFrame As String) As String
+        Return STX & sFrame & KLib.ETB_CalcCRC(sFrame) & ETX
+    End Function
+
     Sub Send(ByVal oClient As Sockets.TcpClient, ByVal sData As String)
         Dim bytData = Text.Encoding.Default.GetBytes(sData)
         oClient.GetStream().Write(bytData, 0, bytData.Length)
@@ -57,6 +62,14 @@ Module Peers
         Using oUdp = NewUdp()
             Return PortOf(oUdp)
         End Using
+    End Function
+
+    ''' <summary>A TCP port that was free a moment ago.</summary>
+    Function FreeTcpPort() As Integer
+        Dim oListener = Listen()
+        Dim iPort = PortOf(oListener)
+        oListener.Stop()
+        Return iPort
     End Function
 
     Function Receive(ByVal oUdp As Sockets.UdpClient, Optional ByRef oFrom As IPEndPoint = Nothing) As String
