@@ -284,7 +284,7 @@ Public Class SLK
             End Select
             ' Each failing check overwrites bytRet, so a MAC length error (26) is reported over a
             ' length (25) or prefix (24) error.
-            If iLarg <> Len(sConfig) Then bytRet = 25 '"nplv i la cfg correctes"
+            If bytRet = 0 And iLarg <> Len(sConfig) Then bytRet = 25 '"nplv i la cfg correctes"
             If Len(sMAC) <> 12 Then bytRet = 26
         End If
         If bytRet = 0 Then
@@ -418,7 +418,7 @@ Public Class SLK
         Dim bytRet As Byte
 
         bytRet = 0
-        If arrNode.bytEstatGlobal(DESC) Then bytRet = 10
+        If arrNode.bytEstatGlobal(ESP) Then bytRet = 10
 
         If bytRet = 0 Then
             GlobalStart(ESP)
