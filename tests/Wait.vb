@@ -1,3 +1,6 @@
+' The tests share fixed ports (SLK's 2000, KretaKSP's 6000) and the serial pair: one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Bounded polling for events raised on other threads.</summary>
 Module Wait
 
