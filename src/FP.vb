@@ -1760,7 +1760,7 @@ Public Module FP
             part3 = part3 * 256
             part3 = part3 * 256
             part2 = section(3) * 256
-            part2 = part3 * 256
+            part2 = part2 * 256
             part1 = section(4) * 256
             i2 = part3 + part2 + part1 + section(5)
 

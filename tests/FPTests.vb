@@ -95,6 +95,10 @@ Public Class FPTests
         ' Status 3 in the last field: only the status comes back.
         Assert.True(FPRX_FIMStreamLL2InsDataHL(KLib.Hex2Bin("7E" & "00000001" & "11223344" & "55667788" & "00000000" & "00000003" & "00000268"), sIns, sData))
         Assert.Equal("00000003;", sData)
+        ' Every byte of the command field counts: 00 01 00 01 is no known command.
+        Assert.True(FPRX_FIMStreamLL2InsDataHL(KLib.Hex2Bin("7E" & "00010001" & New String("0"c, 32) & "00000002"), sIns, sData))
+        Assert.Equal("FIMFF", sIns)
+        Assert.Equal("00000000;000100010000000000000000", sData)
     End Sub
 
     <Fact>
