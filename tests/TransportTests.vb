@@ -17,6 +17,15 @@ Public Class TransportTests
                 Assert.True(WaitUntil(Function() String.Concat(oGot) = "world"))
                 Assert.Equal(0, oClient.Disconnect())
             End Using
+            ' A connection reset by the peer raises TCPError, then TCPClose.
+            AddHandler oClient.TCPError, Sub(n, s) oGot.Enqueue("TCPError " & n)
+            AddHandler oClient.TCPClose, Sub() oGot.Enqueue("TCPClose")
+            Assert.Equal(0, oClient.Connect("127.0.0.1", PortOf(oListener), 0))
+            Dim oReset = Accept(oListener).Client
+            oReset.LingerState = New Sockets.LingerOption(True, 0)
+            oReset.Close()
+            Assert.True(WaitUntil(Function() oGot.Contains("TCPClose")))
+            Assert.Equal({"world", "TCPError 1", "TCPClose"}, oGot.ToArray())
         Finally
             oListener.Stop()
         End Try
@@ -27,6 +36,7 @@ Public Class TransportTests
         Dim oClient As New UDPClient
         Dim oGot As New ConcurrentQueue(Of String)
         AddHandler oClient.DataReceived, Sub(s) oGot.Enqueue(s)
+        AddHandler oClient.UDPClose, Sub() oGot.Enqueue("UDPClose")
         Using oPeer = NewUdp(), oOther = NewUdp()
             Assert.Equal(1, oClient.SendData("x"))
             Assert.Equal(252, oClient.Connect("", 1, 0))
@@ -43,6 +53,7 @@ Public Class TransportTests
             Assert.Equal({"a", "b" & Chr(&HE9)}, oGot.ToArray())
             Assert.Equal(0, oClient.Disconnect())
             Assert.False(oClient.IsOpen())
+            Assert.True(WaitUntil(Function() oGot.Contains("UDPClose")))
         End Using
     End Sub
 
