@@ -21,12 +21,6 @@ Public Class KSPTests
         m_oKSP.CloseServerTCP()
     End Sub
 
-    Private Function NextEvent() As String
-        Dim sEvent As String = Nothing
-        Assert.True(WaitUntil(Function() m_oEvents.TryDequeue(sEvent)), "no event")
-        Return sEvent
-    End Function
-
     Private Sub OpenUDP(ByVal oNode As Sockets.UdpClient)
         Assert.Equal(0, m_oKSP.OpenPortUDP("127.0.0.1", FreeUdpPort(), PortOf(oNode)))
     End Sub
@@ -47,7 +41,7 @@ Public Class KSPTests
             ' The node acknowledges, then answers under the same label.
             SendTo(oNode, KLib.Hex2Bin("0102F003" & sLabel & "0300"), oKSP)
             SendTo(oNode, KLib.Hex2Bin("0102F804" & sLabel & "78797A" & "172662" & "0001FE"), oKSP)
-            Assert.Equal("AnsTrama 1.2 xyz|FE", NextEvent())
+            Assert.Equal("AnsTrama 1.2 xyz|FE", NextEvent(m_oEvents))
             Assert.Equal("0102F003" & sLabel & "0300", KLib.Bin2Hex(Receive(oNode)))
 
             ' A NACK ends the frame and reports its code.
@@ -56,7 +50,7 @@ Public Class KSPTests
             sFrame = KLib.Bin2Hex(Receive(oNode))
             Assert.Matches("^0102F804[0-7][0-9A-F]616263$", sFrame)
             SendTo(oNode, KLib.Hex2Bin("0102F003" & Mid(sFrame, 9, 2) & "0205"), oKSP)
-            Assert.Equal("AnsNACK 1.2 5", NextEvent())
+            Assert.Equal("AnsNACK 1.2 5", NextEvent(m_oEvents))
             Assert.Equal(0, m_oKSP.SendTrama(1, 2, "x"))
         End Using
     End Sub
@@ -74,19 +68,19 @@ Public Class KSPTests
             SendTo(oNode, KLib.Hex2Bin("0102F80305" & "6162"), oKSP)
             Assert.Equal("0102F003050300", KLib.Bin2Hex(Receive(oNode)))
             Assert.Equal("0102F003050300", KLib.Bin2Hex(Receive(oNode)))
-            Assert.Equal("OnEvent 1.2 ab|", NextEvent())
+            Assert.Equal("OnEvent 1.2 ab|", NextEvent(m_oEvents))
             SendTo(oNode, KLib.Hex2Bin("0102A1020700"), oKSP)
-            Assert.Equal("OnTramaProg 1.2 A1020700", NextEvent())
+            Assert.Equal("OnTramaProg 1.2 A1020700", NextEvent(m_oEvents))
             Assert.Empty(m_oEvents)
 
             m_oKSP.m_bEsHex = True
             SendTo(oNode, KLib.Hex2Bin("0102F80306" & "6162" & "172662" & "0001FE"), oKSP)
-            Assert.Equal("OnEventHex 1.2 6162|FE", NextEvent())
+            Assert.Equal("OnEventHex 1.2 6162|FE", NextEvent(m_oEvents))
             Assert.Equal("0102F003060300", KLib.Bin2Hex(Receive(oNode)))
             Assert.Equal(0, m_oKSP.SendTrama(1, 2, "q"))
             Dim sLabel = Mid(KLib.Bin2Hex(Receive(oNode)), 9, 2)
             SendTo(oNode, KLib.Hex2Bin("0102F802" & sLabel & "71"), oKSP)
-            Assert.Equal("AnsTramaHex 1.2 71|", NextEvent())
+            Assert.Equal("AnsTramaHex 1.2 71|", NextEvent(m_oEvents))
         End Using
     End Sub
 
@@ -98,7 +92,7 @@ Public Class KSPTests
             Dim sFrame = Receive(oNode)
             Assert.Equal(sFrame, Receive(oNode))
             Assert.Equal(sFrame, Receive(oNode))
-            Assert.Equal("NodeTimeOut 1.2", NextEvent())
+            Assert.Equal("NodeTimeOut 1.2", NextEvent(m_oEvents))
         End Using
     End Sub
 
@@ -111,15 +105,15 @@ Public Class KSPTests
         Using oNode As New Sockets.TcpClient("127.0.0.1", iPort)
             oNode.ReceiveTimeout = 5000
             Send(oNode, Framed("0102" & "8202" & "6B05"))
-            Assert.Equal("NodeConnected 1.2 107 5", NextEvent())
-            Assert.Equal("OnTramaProg 1.2 82026B05", NextEvent())
+            Assert.Equal("NodeConnected 1.2 107 5", NextEvent(m_oEvents))
+            Assert.Equal("OnTramaProg 1.2 82026B05", NextEvent(m_oEvents))
 
             Assert.Equal(0, m_oKSP.SendTrama(1, 2, "abc", Chr(&HD0)))
             Dim sFrame = ReadFrame(oNode)
             Dim sTrama = "0102F804" & Mid(sFrame, 10, 2) & "616263"
             Assert.Equal(Framed(sTrama).TrimEnd(ETX(0)) & Chr(23) & Framed("0001D0").Substring(1), sFrame)
             Send(oNode, Framed("0102F803" & Mid(sTrama, 9, 2) & "6869"))
-            Assert.Equal("AnsTrama 1.2 hi|", NextEvent())
+            Assert.Equal("AnsTrama 1.2 hi|", NextEvent(m_oEvents))
             Assert.Equal(Framed("0102F003" & Mid(sTrama, 9, 2) & "0300"), ReadFrame(oNode))
 
             ' A client that never identifies itself is told so after KSPTCP_INFO_TOUT.
@@ -128,7 +122,7 @@ Public Class KSPTests
                 Assert.Equal(Framed("0BFF0200"), ReadFrame(oSilent))
             End Using
         End Using
-        Assert.Equal("NodeDisconnected 1.2", NextEvent())
+        Assert.Equal("NodeDisconnected 1.2", NextEvent(m_oEvents))
     End Sub
 
 End Class

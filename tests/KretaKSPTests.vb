@@ -19,12 +19,6 @@ Public Class KretaKSPTests
         m_oKreta.CloseServerTCP()
     End Sub
 
-    Private Function NextEvent() As String
-        Dim sEvent As String = Nothing
-        Assert.True(WaitUntil(Function() m_oEvents.TryDequeue(sEvent)), "no event")
-        Return sEvent
-    End Function
-
     <Fact>
     Public Sub SendsGCRsToNodesOverUDP()
         ' KretaKSP always sends to port 6000 of the node's address.
@@ -40,14 +34,14 @@ Public Class KretaKSPTests
             Dim sLabel = Mid(sFrame, 9, 2)
             SendTo(oNode, KLib.Hex2Bin("0102F003" & sLabel & "0300"), oKSP)
             SendTo(oNode, KLib.Hex2Bin("0102F807" & sLabel & KLib.Bin2Hex("650ABC")), oKSP)
-            Assert.Equal("Ans 1.2 650ABC||" & iLabel, NextEvent())
+            Assert.Equal("Ans 1.2 650ABC||" & iLabel, NextEvent(m_oEvents))
             Assert.Equal("0102F003" & sLabel & "0300", KLib.Bin2Hex(Receive(oNode)))
 
             SendTo(oNode, KLib.Hex2Bin("0102F8047E" & KLib.Bin2Hex("700")), oKSP)
-            Assert.Equal("On 1.2 700|", NextEvent())
+            Assert.Equal("On 1.2 700|", NextEvent(m_oEvents))
 
             Assert.Equal(0, m_oKreta.SendGCR(1, 2, "551", "", iLabel))
-            Assert.Equal("NodeTimeOut 1.2 " & iLabel, NextEvent())
+            Assert.Equal("NodeTimeOut 1.2 " & iLabel, NextEvent(m_oEvents))
         End Using
     End Sub
 
@@ -58,7 +52,7 @@ Public Class KretaKSPTests
         Using oNode As New Sockets.TcpClient("127.0.0.1", iPort)
             oNode.ReceiveTimeout = 5000
             Send(oNode, Framed("0102" & "8202" & "6B05"))
-            Assert.Equal("NodeConnected 1.2 107 5", NextEvent())
+            Assert.Equal("NodeConnected 1.2 107 5", NextEvent(m_oEvents))
             Assert.Equal(2, m_oKreta.SendGCR(1, 3, "550"))
             Dim iLabel As Byte = 0
             Assert.Equal(0, m_oKreta.SendGCR(1, 2, "550ABC", "", iLabel))
@@ -66,9 +60,9 @@ Public Class KretaKSPTests
             Dim sLabel = Mid(sFrame, 10, 2)
             Assert.Equal(Framed("0102F807" & sLabel & KLib.Bin2Hex("550ABC")), sFrame)
             Send(oNode, Framed("0102F807" & sLabel & KLib.Bin2Hex("650ABC")))
-            Assert.Equal("Ans 1.2 650ABC||" & iLabel, NextEvent())
+            Assert.Equal("Ans 1.2 650ABC||" & iLabel, NextEvent(m_oEvents))
         End Using
-        Assert.Equal("NodeDisconnected 1.2", NextEvent())
+        Assert.Equal("NodeDisconnected 1.2", NextEvent(m_oEvents))
     End Sub
 
 End Class

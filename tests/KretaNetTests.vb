@@ -16,12 +16,6 @@ Public Class KretaNetTests
         m_oKreta.ClosePort()
     End Sub
 
-    Private Function NextEvent() As String
-        Dim sEvent As String = Nothing
-        Assert.True(WaitUntil(Function() m_oEvents.TryDequeue(sEvent)), "no event")
-        Return sEvent
-    End Function
-
     <Fact>
     Public Sub ExchangesGCRsOverTCP()
         Dim oListener = Listen()
@@ -36,21 +30,21 @@ Public Class KretaNetTests
                 Threading.Thread.Sleep(200)
                 Assert.False(oPeer.GetStream().DataAvailable, "the second frame must wait for the first answer")
                 Send(oPeer, STX & "650ABC" & ETX)
-                Assert.Equal("Ans 650ABC||" & iLabel1, NextEvent())
+                Assert.Equal("Ans 650ABC||" & iLabel1, NextEvent(m_oEvents))
                 ' ETB: its byte count in 4 hex digits, the bytes in hex, then the CRC of both.
                 Assert.Equal(STX & "551" & Chr(23) & "000301D0FF" & "24" & ETX, ReadFrame(oPeer))
                 Send(oPeer, STX & "651" & Chr(23) & "000301D0FF24" & ETX)
-                Assert.Equal("Ans 651|01D0FF|" & iLabel2, NextEvent())
+                Assert.Equal("Ans 651|01D0FF|" & iLabel2, NextEvent(m_oEvents))
 
                 m_oKreta.SendGCR("552", "", iLabel3)
                 ReadFrame(oPeer)
                 Send(oPeer, STX & "ERROR" & ETX)
-                Assert.Equal("Error " & iLabel3, NextEvent())
+                Assert.Equal("Error " & iLabel3, NextEvent(m_oEvents))
 
                 m_oKreta.SendGCR("553", "", iLabel4)
-                Assert.Equal("NodeTimeOut " & iLabel4, NextEvent())
+                Assert.Equal("NodeTimeOut " & iLabel4, NextEvent(m_oEvents))
             End Using
-            Assert.Equal("TCPClose", NextEvent())
+            Assert.Equal("TCPClose", NextEvent(m_oEvents))
             ' The port is free again after the terminal closed its side.
             Assert.Equal(0, m_oKreta.OpenPortTCP("127.0.0.1", PortOf(oListener)))
             Using oPeer = Accept(oListener)
@@ -73,11 +67,11 @@ Public Class KretaNetTests
             ' ETB: "&b", its byte count as 2 raw bytes, then the raw bytes.
             Assert.Equal(STX & "550" & Chr(23) & "&b" & Chr(0) & Chr(2) & Chr(1) & Chr(&HD0) & ETX, sFrame)
             SendTo(oPeer, STX & "650" & Mid(sFrame, 5), oFrom)
-            Assert.Equal("Ans 650|01D0|" & iLabel, NextEvent())
+            Assert.Equal("Ans 650|01D0|" & iLabel, NextEvent(m_oEvents))
             m_oKreta.SendGCR("551", "", iLabel)
             Assert.Equal(STX & "551" & ETX, Receive(oPeer))
             SendTo(oPeer, STX & "TIMEOUT" & ETX, oFrom)
-            Assert.Equal("TimeOut " & iLabel, NextEvent())
+            Assert.Equal("TimeOut " & iLabel, NextEvent(m_oEvents))
         End Using
     End Sub
 

@@ -24,12 +24,6 @@ Public Class SLKTests
         m_oModule.Close()
     End Sub
 
-    Private Function NextEvent(Optional ByVal iMs As Integer = 5000) As String
-        Dim sEvent As String = Nothing
-        Assert.True(WaitUntil(Function() m_oEvents.TryDequeue(sEvent), iMs), "no event")
-        Return sEvent
-    End Function
-
     Private Shared Function Z(ByVal n As Integer) As String
         Return New String(Chr(0), n)
     End Function
@@ -48,7 +42,7 @@ Public Class SLKTests
         Assert.Equal(Chr(1) & Z(65) & Chr(1) & Z(33), Request())
         Reply(Chr(2) & "MODEL-X" & Z(11) & "2.01" & "017" & "Hall door" & Z(31) & "Maker" & Z(15) &
               Chr(192) & Chr(168) & Chr(1) & Chr(20) & KLib.Hex2Bin(MAC) & Chr(&H13) & Chr(&H88) & Chr(&HC3) & Chr(&H50))
-        Assert.Equal("Search MODEL-X|2.01|017|Hall door|Maker|192.168.1.20|" & MAC & "|5000|50000", NextEvent())
+        Assert.Equal("Search MODEL-X|2.01|017|Hall door|Maker|192.168.1.20|" & MAC & "|5000|50000", NextEvent(m_oEvents))
     End Sub
 
     <Fact>
@@ -61,7 +55,7 @@ Public Class SLKTests
         Assert.Equal(10, m_oSLK.Configure(MAC, "5105" & sBytes))
         Assert.Equal(Chr(3) & Z(65) & "5105" & KLib.Hex2Bin(sBytes) & Z(3) & Z(4) & KLib.Hex2Bin(MAC) & Z(4), Request())
         Reply(Chr(4) & Z(65) & "5105" & KLib.Hex2Bin(sBytes))
-        Assert.Equal("Configure 5105" & sBytes & "000000", NextEvent())
+        Assert.Equal("Configure 5105" & sBytes & "000000", NextEvent(m_oEvents))
     End Sub
 
     <Fact>
@@ -69,7 +63,7 @@ Public Class SLKTests
         Assert.Equal(0, m_oSLK.WriteDescription(MAC, "Door"))
         Assert.Equal(Chr(&HD) & Z(25) & "Door" & Z(36) & Z(24) & KLib.Hex2Bin(MAC) & Z(4), Request())
         Reply(Chr(&HE))
-        Assert.Equal("WriteDescription", NextEvent())
+        Assert.Equal("WriteDescription", NextEvent(m_oEvents))
         Assert.Equal(0, m_oSLK.WriteDescription(MAC, New String("x"c, 50)))
         Assert.Equal(New String("x"c, 40) & Chr(0), Mid(Request(), 27, 41))
     End Sub
@@ -80,7 +74,7 @@ Public Class SLKTests
         Assert.Equal(10, m_oSLK.SendTrama(Chr(&H20) & "again"))
         Assert.Equal(Chr(&H20) & "raw", Request())
         Reply(Chr(&H21) & "answer")
-        Assert.Equal("SendTrama " & Chr(&H21) & "answer 100", NextEvent())
+        Assert.Equal("SendTrama " & Chr(&H21) & "answer 100", NextEvent(m_oEvents))
     End Sub
 
     <Fact>
@@ -88,7 +82,7 @@ Public Class SLKTests
         Assert.Equal(0, m_oSLK.HotReset(MAC))
         Assert.Equal(Chr(5) & Z(89) & KLib.Hex2Bin(MAC) & Z(4), Request())
         Assert.Equal(0, m_oSLK.SendTrama("x"))
-        Assert.Equal("NodeTimeOut", NextEvent(8000))
+        Assert.Equal("NodeTimeOut", NextEvent(m_oEvents, 8000))
         Assert.True(WaitUntil(Function() m_oSLK.SendTrama("x") = 0, 8000))
     End Sub
 

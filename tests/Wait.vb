@@ -13,4 +13,11 @@ Module Wait
         Return True
     End Function
 
+    ''' <summary>Takes the next event from the queue, waiting for it.</summary>
+    Function NextEvent(ByVal oEvents As ConcurrentQueue(Of String), Optional ByVal iMs As Integer = 5000) As String
+        Dim sEvent As String = Nothing
+        Assert.True(WaitUntil(Function() oEvents.TryDequeue(sEvent), iMs), "no event")
+        Return sEvent
+    End Function
+
 End Module
