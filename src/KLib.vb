@@ -36,26 +36,18 @@ Module KLib
         Return Right("00" & Hex(b), 2)
     End Function
 
+    ''' <summary>True when s is exactly n characters long and each is a hex digit.</summary>
     Public Function ChkHexString(ByVal s As String, ByVal n As Integer) As Boolean
-        Return ChkString(s, n, "0123456789ABCDEFabcdef")
+        Return Len(s) = n AndAlso Not s Like "*[!0-9A-Fa-f]*"
     End Function
 
     Public Function ChkDecString(ByVal s As String, ByVal n As Integer) As Boolean
-        Return ChkString(s, n, "0123456789")
+        Return Len(s) = n AndAlso Not s Like "*[!0-9]*"
     End Function
 
+    ''' <summary>As ChkHexString, where a character may also be "*".</summary>
     Public Function ChkHexAstString(ByVal s As String, ByVal n As Integer) As Boolean
-        Return ChkString(s, n, "0123456789ABCDEFabcdef*")
-    End Function
-
-    ''' <summary>True when s is exactly n characters long and each of them is in sValid.</summary>
-    Private Function ChkString(ByVal s As String, ByVal n As Integer, ByVal sValid As String) As Boolean
-        Dim i As Integer
-        If Len(s) <> n Then Return False
-        For i = 1 To Len(s)
-            If InStr(sValid, Mid(s, i, 1), CompareMethod.Binary) = 0 Then Return False
-        Next
-        Return True
+        Return Len(s) = n AndAlso Not s Like "*[!0-9A-Fa-f*]*"
     End Function
 
     ''' <summary>Sum of the character codes modulo 256, as two upper-case hex digits.</summary>

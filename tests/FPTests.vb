@@ -32,6 +32,8 @@ Public Class FPTests
         ' With a payload: the length field, the payload, and the payload sum after it.
         Assert.Equal("7E" & "00000013" & "00000000" & "00000000" & "0000000A" & "00000000" & "0000001D" &
                      "0102030405060708090A" & "00000037", Build("FIM13", "0102030405060708090A"))
+        ' A RID may hold "*" wildcards.
+        Assert.StartsWith("7E00000013", Build("FIM13", "01020304050607080A**"))
     End Sub
 
     <Fact>
