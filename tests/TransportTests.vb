@@ -18,12 +18,13 @@ Public Class TransportTests
                 Assert.Equal(0, oClient.Disconnect())
             End Using
             ' A connection reset by the peer raises TCPError, then TCPClose.
-            AddHandler oClient.TCPError, Sub(n, s) oGot.Enqueue("TCPError " & n)
-            AddHandler oClient.TCPClose, Sub() oGot.Enqueue("TCPClose")
-            Assert.Equal(0, oClient.Connect("127.0.0.1", PortOf(oListener), 0))
-            Dim oReset = Accept(oListener).Client
-            oReset.LingerState = New Sockets.LingerOption(True, 0)
-            oReset.Close()
+            Dim oReset As New TCPClient
+            AddHandler oReset.TCPError, Sub(n, s) oGot.Enqueue("TCPError " & n)
+            AddHandler oReset.TCPClose, Sub() oGot.Enqueue("TCPClose")
+            Assert.Equal(0, oReset.Connect("127.0.0.1", PortOf(oListener), 0))
+            Dim oPeerSocket = Accept(oListener).Client
+            oPeerSocket.LingerState = New Sockets.LingerOption(True, 0)
+            oPeerSocket.Close()
             Assert.True(WaitUntil(Function() oGot.Contains("TCPClose")))
             Assert.Equal({"world", "TCPError 1", "TCPClose"}, oGot.ToArray())
         Finally
