@@ -31,10 +31,14 @@ Module Peers
 
     ''' <summary>Reads up to and including the next ETX.</summary>
     Function ReadFrame(ByVal oClient As Sockets.TcpClient) As String
+        Return ReadFrame(oClient.GetStream())
+    End Function
+
+    Function ReadFrame(ByVal oStream As IO.Stream) As String
         Dim sFrame As String = ""
         Dim iByte As Integer
         Do
-            iByte = oClient.GetStream().ReadByte()
+            iByte = oStream.ReadByte()
             If iByte < 0 Then Exit Do
             sFrame &= Text.Encoding.Default.GetString({CByte(iByte)})
         Loop Until iByte = 3

@@ -26,17 +26,6 @@ Public Class SerialTests
         IO.File.Delete("DEV7")
     End Sub
 
-    ''' <summary>Reads what the library sent, up to and including the next ETX.</summary>
-    Private Function ReadFrame() As String
-        Dim sFrame As String = ""
-        Dim iByte As Integer
-        Do
-            iByte = m_oDevice.ReadByte()
-            sFrame &= Chr(iByte)
-        Loop Until iByte = 3
-        Return sFrame
-    End Function
-
     <Fact>
     Public Sub KretaNetExchangesGCRsOverTheSerialPort()
         Dim oKreta As New KretaNet
@@ -48,12 +37,12 @@ Public Class SerialTests
             Assert.Equal(0, oKreta.SetUpKreta())
             Dim iLabel1 As Byte = 0, iLabel2 As Byte = 0
             Assert.Equal(0, oKreta.SendGCR("550ABC", "", iLabel1))
-            Assert.Equal(STX & "550ABC" & ETX, ReadFrame())
+            Assert.Equal(STX & "550ABC" & ETX, ReadFrame(m_oDevice.BaseStream))
             m_oDevice.Write(STX & "650ABC" & ETX)
             Assert.True(WaitUntil(Function() oEvents.Contains("650ABC||" & iLabel1)))
             ' ETB: its byte count in 4 hex digits, the bytes in hex, then the CRC of both.
             Assert.Equal(0, oKreta.SendGCR("551", "AB", iLabel2))
-            Assert.Equal(STX & "551" & Chr(23) & "00024142" & "8D" & ETX, ReadFrame())
+            Assert.Equal(STX & "551" & Chr(23) & "00024142" & "8D" & ETX, ReadFrame(m_oDevice.BaseStream))
             m_oDevice.Write(STX & "651" & Chr(23) & "00024142" & "8D" & ETX)
             Assert.True(WaitUntil(Function() oEvents.Contains("651|AB|" & iLabel2)))
         Finally
@@ -71,11 +60,11 @@ Public Class SerialTests
         Assert.Equal(0, oKSP.OpenPortCom(7))
         Try
             Assert.Equal(0, oKSP.SendTrama(1, 2, "abc"))
-            Dim sFrame = ReadFrame()
+            Dim sFrame = ReadFrame(m_oDevice.BaseStream)
             Assert.Equal(Framed("0102F804" & Mid(sFrame, 10, 2) & "616263"), sFrame)
             m_oDevice.Write(Framed("0102F80305" & "6162"))
             Assert.True(WaitUntil(Function() oEvents.Contains("1.2 ab")))
-            Assert.Equal(Framed("0102F003050300"), ReadFrame())
+            Assert.Equal(Framed("0102F003050300"), ReadFrame(m_oDevice.BaseStream))
         Finally
             oKSP.ClosePort()
         End Try
