@@ -282,8 +282,8 @@ Public Class SLK
                 Case Else
                     bytRet = 24 '"nplv i cfg correctes"
             End Select
-            ' Each failing check overwrites bytRet, so a MAC length error (26) is reported over a
-            ' length (25) or prefix (24) error.
+            ' A wrong length (25) is reported only for a known prefix; a MAC that is not 12
+            ' characters (26) is reported over either.
             If bytRet = 0 And iLarg <> Len(sConfig) Then bytRet = 25 '"nplv i la cfg correctes"
             If Len(sMAC) <> 12 Then bytRet = 26
         End If
