@@ -115,6 +115,7 @@ Friend Class DataFIFO
     ''' <param name="sTxTrama">Dades a enviar</param>
     ''' <param name="sETB">Bloc d'enquadrament de la trama (protocol ASic) </param>
     ''' <returns>Numero de trames pendents d'enviar al FIFO</returns>
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function FIFO_IN(ByVal iNumNode As Integer, ByVal iGroup As Integer, ByVal bRetry As Boolean, ByVal sTxTrama As String, ByVal sETB As String, Optional ByRef iLabel As Byte = 0, Optional ByVal iTOut As Byte = &HFF) As Integer
 
         Dim iNumCmd As Integer
@@ -182,10 +183,14 @@ Friend Class DataFIFO
     ''' <param name="iNumNode">Numero de node [0..Nodes-1]</param>
     ''' <param name="iGroup">Grup enviat</param>
     ''' <returns>TRUE = La trama ha estat reconeguda</returns>
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function FIFO_Event(ByVal iNumNode As Integer, ByVal iGroup As Integer, Optional ByRef iLabel As Byte = 0) As Boolean
 
         Dim bTramaOK As Boolean = False
         Dim n As Integer = iNumNode
+
+        ' With nothing queued, no reply or delay belongs to a frame.
+        If m_oNodes(n).m_iNumCmd = 0 Then Return False
 
         ' Groups 0, 254 and 255 count as the reply to the head frame, whatever group it was sent
         ' with.
@@ -209,6 +214,7 @@ Friend Class DataFIFO
 
                 FIFO_ReSend(iNumNode)
             Else
+                m_oNodes(iNumNode).m_iTimeOut = 0
                 RaiseEvent FrameDelay(iNumNode, m_oNodes(iNumNode).m_iLabel(m_oNodes(iNumNode).m_iIndexCmd))
 
                 If FIFO_OUT(iNumNode) <> 0 Then
@@ -272,6 +278,7 @@ Friend Class DataFIFO
     ''' <summary>
     ''' Decrementa el timeout de la trama acutal i reenvia o neteja el FIFO
     ''' </summary>
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Private Sub m_oTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles m_oTimer.Elapsed
 
         Dim i As Integer

@@ -59,8 +59,28 @@ Public Class DataFIFOTests
     End Sub
 
     <Fact>
+    Public Sub FramesQueuedFromTwoThreadsAtOnceAreAllSent()
+        Dim oFIFO = NewFIFO(100000)
+        oFIFO.m_iParRetryTOut = 100
+        Dim oStart As New Threading.Barrier(2)
+        Dim oThreads = {"A", "B"}.Select(Function(sName) New Threading.Thread(
+            Sub()
+                oStart.SignalAndWait()
+                For i = 1 To 50000
+                    oFIFO.FIFO_IN(0, 1650, True, sName & i, "")
+                Next
+            End Sub)).ToList()
+        oThreads.ForEach(Sub(oThread) oThread.Start())
+        oThreads.ForEach(Sub(oThread) oThread.Join())
+        For i = 1 To 100000
+            oFIFO.FIFO_Event(0, 0)
+        Next
+        Assert.Equal(100000, m_oSent.Distinct().Count())
+    End Sub
+
+    <Fact>
     Public Sub ADelayedFrameIsResentUntilTheDelayLimitThenDropped()
-        Dim oFIFO = NewFIFO(4)
+        Dim oFIFO = NewFIFO(2)
         oFIFO.m_iParRetryTOut = 100
         oFIFO.FIFO_IN(0, 1650, True, "A", "", 7)
         oFIFO.FIFO_IN(0, 1650, True, "B", "", 8)
@@ -71,6 +91,15 @@ Public Class DataFIFOTests
         Assert.True(oFIFO.FIFO_Event(0, 253))
         Assert.Equal("D7", String.Join(",", m_oEvents))
         Assert.Equal("A,A,A,B", Sent())
+        ' Dropped on a delay with nothing queued behind it, a frame leaves no timeout armed: none is
+        ' reported for the answered B whose slot is the head now.
+        Assert.True(oFIFO.FIFO_Event(0, 0))
+        oFIFO.FIFO_IN(0, 1650, True, "C", "", 9, 3)
+        For i = 1 To 3
+            Assert.True(oFIFO.FIFO_Event(0, 253))
+        Next
+        Threading.Thread.Sleep(600)
+        Assert.Equal("D7,D9", String.Join(",", m_oEvents))
     End Sub
 
     <Fact>
