@@ -302,7 +302,7 @@ Public Module FP
             Case strINSFP_FDA_DB_ADD_REC
                 ' DataHL is 1620 chars: a 00 or 01 flag, a 4-char hex ID, 1600 hex chars of
                 ' template, and 14 time digits starting at char 1607.
-                If (Mid(DataHL, 1, 2) = "00" Or Mid(DataHL, 1, 2) = "01") And ChkHexString(Mid(DataHL, 3, 4), 4) And ChkHexString(Mid(DataHL, 7, 1600), 1600) And ChkDecString(Mid(DataHL, 1607, 2), 2) Then
+                If (Mid(DataHL, 1, 2) = "00" Or Mid(DataHL, 1, 2) = "01") And ChkHexString(Mid(DataHL, 3, 4), 4) And ChkHexString(Mid(DataHL, 7, 1600), 1600) And ChkDecString(Mid(DataHL, 1607, 14), 14) Then
                     strNormal = ""
                     strNormal += "00"
                     strNormal += strINSFP_FDA_DB_ADD_REC
@@ -462,7 +462,7 @@ Public Module FP
                     strNormal += Mid(DataHL, 3, 2)
                     strNormal += Mid(DataHL, 5, 4)
                     strNormal += Mid(DataHL, 9, 4)
-                    f1 = Val(Len(DataHL) - 12)
+                    f1 = Val(Len(DataHL) - 12) / 2
                     strData = Hex(f1)
                     While Len(strData) < 8
                         strData = "0" & strData
@@ -680,14 +680,14 @@ Public Module FP
                         strNormal += "00000024"
                         strNormal += Mid(DataHL, 1, 8)
                         strNormal += "00000000"
-                        f1 = (Val(Len(DataHL) - 0)) / 2
+                        f1 = (Val(Len(DataHL) - 8)) / 2
                         strData = Hex(f1)
                         While Len(strData) < 8
                             strData = "0" & strData
                         End While
                         strNormal += strData
                         strNormal += "00000000"
-                        strNormal += Mid(DataHL, 1, 20)
+                        strNormal += Mid(DataHL, 9)
                         Call FPTX_FIMStreamML2StreamLL(strNormal, StreamLL)
                         fOK = True
                     End If
@@ -1599,7 +1599,7 @@ Public Module FP
                 DataHL = DataHL & b2h(section(5)) & b2h(section(6))
                 phoneSum = Val("&H" & b2h(section(9)) & b2h(section(10)))
                 For i = 1 To phoneSum
-                    DataHL = DataHL & b2h(Asc(Mid(StreamLL, 15 + 1 + i, 1)))
+                    DataHL = DataHL & b2h(Asc(Mid(StreamLL, 12 + i, 1)))
                 Next i
 
             End If

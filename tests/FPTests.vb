@@ -23,6 +23,8 @@ Public Class FPTests
         Dim sRec = Build("71", "01" & "0102" & sTemplate & "15062026123045")
         Assert.Equal("0071" & "0100" & "0000" & "30030000" & "00" & "A5", Left(sRec, 24))
         Assert.Equal("02010000" & sTemplate & "EA0706000F000C001E002D00", Mid(sRec, 25))
+        ' Generic: the header fields as given, and the payload's byte count in the length field.
+        Assert.Equal("0099" & "3412" & "7856" & "02000000" & "00" & "AF" & "CAFE", Build("FF", "00" & "99" & "1234" & "5678" & "CAFE"))
     End Sub
 
     <Fact>
@@ -32,6 +34,9 @@ Public Class FPTests
         ' With a payload: the length field, the payload, and the payload sum after it.
         Assert.Equal("7E" & "00000013" & "00000000" & "00000000" & "0000000A" & "00000000" & "0000001D" &
                      "0102030405060708090A" & "00000037", Build("FIM13", "0102030405060708090A"))
+        ' SET_MASTER: the first 8 chars are param1, the rest is the payload.
+        Assert.Equal("7E" & "00000024" & "00000001" & "00000000" & "0000000A" & "00000000" & "0000002F" &
+                     "0102030405060708090A" & "00000037", Build("FIM24", "00000001" & "0102030405060708090A"))
         ' A RID may hold "*" wildcards.
         Assert.StartsWith("7E00000013", Build("FIM13", "01020304050607080A**"))
     End Sub
@@ -70,6 +75,10 @@ Public Class FPTests
         Assert.True(FPRX_FDAStreamLL2InsDataHL(FDA("004400000000" & "0C000000" & "00" & "EA0706000F000C001E002D00"), sIns, sData))
         Assert.Equal("44", sIns)
         Assert.Equal("00;15062026123045", sData)
+        ' An unlisted code returns the header fields, then the payload.
+        Assert.True(FPRX_FDAStreamLL2InsDataHL(FDA("0099341278560200000000" & "CAFE"), sIns, sData))
+        Assert.Equal("FF", sIns)
+        Assert.Equal("00;009912345678CAFE", sData)
     End Sub
 
     <Fact>
