@@ -141,7 +141,7 @@ Public Class KSP
 	End Function
 
 	Function IsOpen() As Boolean
-		If Not (m_oTCPServer.IsReady) And Not (m_oUDPSocket.IsOpen) Then
+		If Not (m_oTCPServer.IsReady) And Not (m_oUDPSocket.IsOpen) And Not (m_oSerialCom.IsOpen) Then
 			IsOpen = False
 		Else
 			IsOpen = True
@@ -228,6 +228,7 @@ Public Class KSP
 		SendTrama = SendTrama_Basic(uiAppId, uiNodeId, sData, sExtraData, iRespTOUT)
 	End Function
 
+	<MethodImpl(MethodImplOptions.Synchronized)>
 	Private Function SendTrama_Basic(uiAppId As Byte, uiNodeId As Byte, sData As String, sExtraData As String, iRespTOUT As Byte) As Byte
 		Dim sDestNode As String, sLen As String, sTrama As String, sETB As String
 		Dim iPosReb As Integer, uiRet As Byte
@@ -316,6 +317,7 @@ L0:
 
 		ElseIf m_oSerialCom.IsOpen() Then
 			sTramaS = sTrama & CalcCRC(sTrama)
+			If sETB <> "" Then sTramaS = sTramaS & Chr(&H17) & sETB & CalcCRC(sETB)
 			sTramaS = Chr(&H2) & sTramaS & Chr(&H3)
 			EnviaTrama = m_oSerialCom.SendData(sTramaS) : Exit Function
 
@@ -373,7 +375,7 @@ L0:
 			End If
 
 			If sChar = Chr(&H3) Then
-				If CDbl(m_sRxCOM) > 4 Then
+				If Len(m_sRxCOM) > 4 Then
 					m_sRxCOM = Mid(m_sRxCOM, 2, Len(m_sRxCOM) - 2)
 					Call RebTramaUDP(m_sRxCOM)
 				End If
@@ -617,6 +619,7 @@ L0:
 	'-----------------------------------------------------------------
 	'Funció que finalitza una trama amb resultat ER03 o ACK AUTO
 	'-----------------------------------------------------------------
+	<MethodImpl(MethodImplOptions.Synchronized)>
 	Private Sub F0CtrlEnvTrama(uiAppId As Byte, uiNodeId As Byte, uiIdTrama As Byte)
 		Dim i As Integer
 
@@ -638,6 +641,7 @@ L0:
 	'----------------------------------------------------------------------
 	'Funció que finalitza una trama amb resultat diferent ER03, ER04, ACK AUTO (14)
 	'----------------------------------------------------------------------
+	<MethodImpl(MethodImplOptions.Synchronized)>
 	Private Function FinCtrlEnvTrama(uiAppId As Byte, uiNodeId As Byte, uiIdTrama As Byte) As Integer
 		Dim i As Integer
 
@@ -658,6 +662,7 @@ L0:
 	'-------------------------------------------------------------------
 	'Funció d'inicialització de la trama reben
 	'-------------------------------------------------------------------
+	<MethodImpl(MethodImplOptions.Synchronized)>
 	Private Function IniCtrlRebTrama(uiAppId As Byte, uiNodeId As Byte, uiIdTrama As Byte, sTrama As String) As Byte
 		Dim i As Integer
 
@@ -691,6 +696,7 @@ L0:
 	End Function
 
 	'Quan es tanca un port de comunicacions
+	<MethodImpl(MethodImplOptions.Synchronized)>
 	Private Sub CtrlTramaReset()
 		Call CtrlEnvTramaReset()
 		Call CtrlRebTramaReset()
@@ -787,6 +793,7 @@ L0:
         Next i
     End Sub
 
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Private Sub m_oTimer_Elapsed(sender As Object, e As ElapsedEventArgs) Handles m_oTimer.Elapsed
         If m_oSerialCom.IsOpen() Or m_oUDPSocket.IsOpen() Or m_oTCPServer.IsReady Then
             Call CtrlRebTramaTime()

@@ -59,9 +59,10 @@ Public Class SerialTests
         oKSP.SetConfigOCX("KSPUDP_RETRY_TOUT", 100)
         Assert.Equal(0, oKSP.OpenPortCom(7))
         Try
-            Assert.Equal(0, oKSP.SendTrama(1, 2, "abc"))
+            Assert.Equal(0, oKSP.SendTrama(1, 2, "abc", "AB"))
+            ' The extra data follows as on the TCP server: 17, its length and bytes in hex, their CRC.
             Dim sFrame = ReadFrame(m_oDevice.BaseStream)
-            Assert.Equal(Framed("0102F804" & Mid(sFrame, 10, 2) & "616263"), sFrame)
+            Assert.Equal(Framed("0102F804" & Mid(sFrame, 10, 2) & "616263").TrimEnd(ETX(0)) & Chr(23) & Framed("00024142").Substring(1), sFrame)
             m_oDevice.Write(Framed("0102F80305" & "6162"))
             Assert.True(WaitUntil(Function() oEvents.Contains("1.2 ab")))
             Assert.Equal(Framed("0102F003050300"), ReadFrame(m_oDevice.BaseStream))
