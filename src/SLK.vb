@@ -449,6 +449,7 @@ Public Class SLK
     ''' matters: ESP_Event accepts any frame while a raw send is pending, so it must stay last or it
     ''' would take scan, configure and description replies.
     ''' </summary>
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Private Sub m_oClientUDP_DataReceived(ByVal sData As String) Handles m_oClientUDP.DataReceived
         Dim iLen As Long
 
@@ -587,6 +588,7 @@ Public Class SLK
     ''' Runs every 100 ms on a thread-pool thread, so NodeTimeOut handlers run there too. It only
     ''' counts while the port is open, though the timer starts in New.
     ''' </summary>
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Private Sub m_oTimer_Elapsed(ByVal sender As Object, ByVal e As Timers.ElapsedEventArgs) Handles m_oTimer.Elapsed
         On Error Resume Next
         If m_oClientUDP.IsOpen Then
