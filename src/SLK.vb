@@ -72,6 +72,7 @@ Public Class SLK
         GetVersion = strCTLVER
     End Function
 
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function OpenPort(Optional ByVal sBroadCast As String = "255.255.255.255", Optional ByVal iHostPort As Integer = 2001) As Byte
         Dim bRet As Byte
         bRet = m_oClientUDP.Connect(sBroadCast, 2000, iHostPort)
@@ -90,6 +91,7 @@ Public Class SLK
         IsOpen = m_oClientUDP.IsOpen
     End Function
 
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function HotReset(ByVal sMAC As String) As Byte
         ' Clears every pending transaction first, so late replies to them no longer raise
         ' configure or description events.
@@ -97,18 +99,22 @@ Public Class SLK
         HotReset = RESET1_HotReset(sMAC)
     End Function
 
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function Search(Optional ByVal bBroadCast As Boolean = False) As Byte
         Search = SCAN_Search(bBroadCast)
     End Function
 
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function Configure(ByVal sMAC As String, ByVal sConfig As String) As Byte
         Configure = CFG_Configure(sMAC, sConfig)
     End Function
 
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function WriteDescription(ByVal sMAC As String, ByVal sDescription As String) As Byte
         WriteDescription = DESC_WriteDesc(sMAC, sDescription)
     End Function
 
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function SendTrama(ByVal sTrama As String) As Byte
         SendTrama = ESP_SendTrama(sTrama)
     End Function
