@@ -233,13 +233,12 @@ Public Class KSP
 		Dim sDestNode As String, sLen As String, sTrama As String, sETB As String
 		Dim iPosReb As Integer, uiRet As Byte
 
-		On Error GoTo L0
+		On Error GoTo SendTrama_Basic_Error
 		If Not m_oTCPServer.IsReady() And Not m_oUDPSocket.IsOpen() And Not m_oSerialCom.IsOpen() Then
-			SendTrama_Basic = 1
-			Return SendTrama_Basic
+			Return 1
 		End If
 
-		sDestNode = Right("0000" & Hex(Val(uiAppId) * 256 + Val(uiNodeId)), 4)
+		sDestNode = Right("0000" & Hex(uiAppId * 256 + uiNodeId), 4)
 		sLen = Right("00" & Hex(Len(sData) + 1), 2)
 		sTrama = sDestNode & "F8" & sLen & GetNewEtiq()
 		sTrama = sTrama & KLib.Bin2Hex(sData)
@@ -258,38 +257,33 @@ Public Class KSP
 				cCtrlEnvTrama(iPosReb).uiTimeOut = m_iKSPTCP_RetryTOut
 				cCtrlEnvTrama(iPosReb).uiRespTOUT = cCtrlEnvTrama(iPosReb).uiTimeOut
 				If iRespTOUT <> 255 Then cCtrlEnvTrama(iPosReb).uiRespTOUT = iRespTOUT
-				SendTrama_Basic = 0
-				Return SendTrama_Basic
+				Return 0
 			Else
-				SendTrama_Basic = uiRet
-				Return SendTrama_Basic
+				Return uiRet
 			End If
 		Else
-			SendTrama_Basic = 10
-			Return SendTrama_Basic
+			Return 10
 		End If
 
-L0:
+SendTrama_Basic_Error:
 		SendTrama_Basic = 255
 	End Function
 
 	Public Function SendTramaProg(uiAppId As Byte, uiNodeId As Byte, sData As String) As Byte
 		Dim sTrama As String
-		Dim iLen As Byte
 
-		On Error GoTo L0
+		On Error GoTo SendTramaProg_Error
 		If Not m_oTCPServer.IsReady() And Not m_oUDPSocket.IsOpen() And Not m_oSerialCom.IsOpen() Then
-			SendTramaProg = 1
-			Return SendTramaProg
+			Return 1
 		End If
 
-		iLen = CType(Val(uiAppId), Byte) : sTrama = KLib.Hex2(iLen)
-		iLen = CType(Val(uiNodeId), Byte) : sTrama = sTrama & KLib.Hex2(iLen)
+		sTrama = KLib.Hex2(uiAppId)
+		sTrama = sTrama & KLib.Hex2(uiNodeId)
 		sTrama = sTrama & sData
 		SendTramaProg = EnviaTrama(uiAppId, uiNodeId, sTrama, "")
 		Exit Function
 
-L0:
+SendTramaProg_Error:
 		SendTramaProg = 255
 	End Function
 
@@ -318,7 +312,7 @@ L0:
 		ElseIf m_oSerialCom.IsOpen() Then
 			sTramaS = sTrama & CalcCRC(sTrama)
 			If sETB <> "" Then sTramaS = sTramaS & Chr(&H17) & sETB & CalcCRC(sETB)
-			sTramaS = Chr(&H2) & sTramaS & Chr(&H3)
+			sTramaS = Chr(ITSERIE) & sTramaS & Chr(FTSERIE)
 			EnviaTrama = m_oSerialCom.SendData(sTramaS) : Exit Function
 
 		End If
@@ -334,9 +328,9 @@ L0:
 			If m_cListClientTCP(i).bOcupat Then
 				If (uiAppId = m_cListClientTCP(i).uiAppId) And (uiNodeId = m_cListClientTCP(i).uiNodeId) Then
 					If sETB = "" Then
-						sTramaS = Chr(&H2) & sTrama & CalcCRC(sTrama) & Chr(&H3)
+						sTramaS = Chr(ITSERIE) & sTrama & CalcCRC(sTrama) & Chr(FTSERIE)
 					Else
-						sTramaS = Chr(&H2) & sTrama & CalcCRC(sTrama) & Chr(&H17) & sETB & CalcCRC(sETB) & Chr(&H3)
+						sTramaS = Chr(ITSERIE) & sTrama & CalcCRC(sTrama) & Chr(&H17) & sETB & CalcCRC(sETB) & Chr(FTSERIE)
 					End If
 					SendTramaServerTCP = m_oTCPServer.SendData(i, sTramaS)
 					Exit For
@@ -368,13 +362,13 @@ L0:
 
 		For i = 1 To Len(sData)
 			sChar = Mid(sData, i, 1)
-			If sChar = Chr(&H2) Then
+			If sChar = Chr(ITSERIE) Then
 				m_sRxCOM = sChar
 			Else
 				m_sRxCOM = m_sRxCOM & sChar
 			End If
 
-			If sChar = Chr(&H3) Then
+			If sChar = Chr(FTSERIE) Then
 				If Len(m_sRxCOM) > 4 Then
 					m_sRxCOM = Mid(m_sRxCOM, 2, Len(m_sRxCOM) - 2)
 					Call RebTramaUDP(m_sRxCOM)
@@ -464,11 +458,11 @@ L0:
 	End Sub
 
 	Private Sub OnRxCharSvr(Index As Integer, sData As String)
-		If sData = Chr(&H2) Then
+		If sData = Chr(ITSERIE) Then
 			m_cListClientTCP(Index).sDataReb = sData
 		Else
 			m_cListClientTCP(Index).sDataReb = m_cListClientTCP(Index).sDataReb & sData
-			If sData = Chr(&H3) Then
+			If sData = Chr(FTSERIE) Then
 				Call RebTramaSvr(Index, m_cListClientTCP(Index).sDataReb)
 				m_cListClientTCP(Index).sDataReb = ""
 			End If
@@ -479,7 +473,7 @@ L0:
 		Dim sTrama As String, sBlock As String, iPos As Integer, sETB As String, uiCode1 As Byte, uiCode2 As Byte
 
 		If Len(sData) > 15 Then
-			If Mid(sData, 1, 1) = Chr(&H2) And Mid(sData, Len(sData), 1) = Chr(&H3) Then
+			If Mid(sData, 1, 1) = Chr(ITSERIE) And Mid(sData, Len(sData), 1) = Chr(FTSERIE) Then
 				If m_cListClientTCP(Index).uiAppId = &HFF Then
 					m_cListClientTCP(Index).uiAppId = CType(Val("&H" & Mid(sData, 2, 2)), Byte) And &H3F
 					m_cListClientTCP(Index).uiNodeId = CType(Val("&H" & Mid(sData, 4, 2)), Byte)
@@ -513,7 +507,7 @@ L0:
 	'
 	'----------------------------------------------------------------------------------
 	Private Sub RebTrama(sData As String, sETB As String)
-		Dim uiAppId As Byte, uiNodeId As Byte, uiIdTrama As Byte, iNumChar As Integer, sTram As String, sLen As String, sCommand As String, iRet As Integer
+		Dim uiAppId As Byte, uiNodeId As Byte, uiIdTrama As Byte, iNumChar As Integer, sTram As String, sAck As String, sCommand As String, iRet As Integer
 		Dim sDataER As String
 
 		If Len(sData) > 9 Then
@@ -539,8 +533,8 @@ L0:
 				iNumChar = CInt(Val("&H" & Mid(sData, 7, 2)) - 1)
 				sTram = KLib.Hex2Bin(Mid(sData, 11, iNumChar * 2))
 
-				sLen = Mid(sData, 1, 4) & "F003" & Mid(sData, 9, 2) & "0300"
-				Call EnviaTrama(uiAppId, uiNodeId, sLen, "")
+				sAck = Mid(sData, 1, 4) & "F003" & Mid(sData, 9, 2) & "0300"
+				Call EnviaTrama(uiAppId, uiNodeId, sAck, "")
 
         If IniCtrlRebTrama(uiAppId, uiNodeId, uiIdTrama, sTram) = 0 Then
           If iRet = 0 Then                  'L'etiqueta de la trama no es la anterior
@@ -656,7 +650,6 @@ L0:
 				End If
 			End If
 		Next i
-		If FinCtrlEnvTrama = 0 Then FinCtrlEnvTrama = 0
 	End Function
 
 	'-------------------------------------------------------------------
@@ -785,7 +778,7 @@ L0:
                     'Hem de tancar el client TCP perquè no ha enviat trama d'identificació
                     If m_cListClientTCP(i).uiAppId = &HFF And m_cListClientTCP(i).uiNodeId = &HFF Then
                         sTrama = "0BFF0200"
-                        sTrama = Chr(&H2) & sTrama & CalcCRC(sTrama) & Chr(&H3)
+                        sTrama = Chr(ITSERIE) & sTrama & CalcCRC(sTrama) & Chr(FTSERIE)
                         m_oTCPServer.SendData(i, sTrama)
                     End If
                 End If
