@@ -68,7 +68,7 @@ Public Class ServerTCP
       m_oThread.Start()
       Connect = 0
     Catch ex As System.Exception
-      RaiseEvent ServerError(1, ex.Message.ToString)
+      RaiseEvent ServerError(1, ex.Message)
       Connect = 255
       Exit Function
     End Try
@@ -88,7 +88,7 @@ Public Class ServerTCP
     End If
     Dim i As Integer
     ' Covers every slot, including the unused slot 0.
-    For i = 0 To 250
+    For i = 0 To MAX_LIST_NODE
       Call Client_Disconnect(i)
     Next
     'Si Disconnected y n ose ha efectuado el Close() lo ejecuto
@@ -180,13 +180,10 @@ SendData_Error:
   'Llegeix un datagrama quan arriba
   Private Sub Client_Read(ByVal Index As Object)
     Dim byData() As Byte, iLen As Integer
-    Dim SError As System.Net.Sockets.SocketError
-
 
     ' Node events are raised on the per-client thread.
     RaiseEvent NodeConnected(CInt(Index))
     Do While True
-      SError = Net.Sockets.SocketError.Success
       Try
         ' ReDim gives upper bound m_iMaxLonDatagrama, so the buffer holds 1101 bytes. Longer
         ' messages arrive in several NodeDataArrival events, and one event may carry parts of
@@ -217,8 +214,6 @@ SendData_Error:
     End If
     m_lClientTCP(CInt(Index)).bOcupat = False
     RaiseEvent NodeDisconnected(CInt(Index))
-    Exit Sub
-
   End Sub
 #End Region
 

@@ -108,10 +108,8 @@ Public Class TCPClient
     Private Sub LeerSocket()
         Dim bytDatosRecibidos() As Byte
         Dim iNumBytesRebut As Integer
-        Dim soError As SocketError
 
         Do While (True)
-            soError = SocketError.Success
             Try
                 ' The buffer holds 11001 bytes, because VB array bounds are inclusive.
                 ReDim bytDatosRecibidos(m_iMaxLonDatagrama)
@@ -128,7 +126,7 @@ Public Class TCPClient
                 If Not m_bSalir Then
                     ' The error number is always 1. The inner exception's message is preferred
                     ' when there is one.
-                    RaiseEvent TCPError(1, If(ex.InnerException IsNot Nothing, ex.InnerException.Message.ToString(), ex.Message))
+                    RaiseEvent TCPError(1, If(ex.InnerException IsNot Nothing, ex.InnerException.Message, ex.Message))
                 End If
                 Exit Do
             End Try

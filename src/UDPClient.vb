@@ -91,19 +91,19 @@ Public Class UDPClient
     ''' </summary>
     Public Function SendData(ByVal Datos As String, Optional ByVal sRemHost As String = "", Optional ByVal iRemPort As Integer = 0) As Byte
         Dim bytData() As Byte
-        Dim IPEndPoint As IPEndPoint
+        Dim oRemEndPoint As IPEndPoint
 
         If m_bIsOpen = False Then Return 1
 
         Try
             If sRemHost = "" Then sRemHost = m_sRemHost
             If iRemPort = 0 Then iRemPort = m_iRemPort
-            IPEndPoint = New IPEndPoint(System.Net.IPAddress.Parse(sRemHost), iRemPort)
+            oRemEndPoint = New IPEndPoint(System.Net.IPAddress.Parse(sRemHost), iRemPort)
             ' Both ends must share the system code page, because Encoding.Default is used for both
             ' sending and receiving.
             bytData = System.Text.Encoding.Default.GetBytes(Datos)
             If m_oSocket IsNot Nothing Then
-                m_oSocket.SendTo(bytData, bytData.Length(), SocketFlags.None, IPEndPoint)
+                m_oSocket.SendTo(bytData, bytData.Length(), SocketFlags.None, oRemEndPoint)
             End If
         Catch ex As Exception
             Return 255
@@ -118,16 +118,8 @@ Public Class UDPClient
     Private Sub LeerSocket()
         Dim iNumBytesRebut As Integer
         Dim bytDatosRecibidos() As Byte
-        Dim oRemEndPoint As New IPEndPoint(IPAddress.Any, 0)
-        Dim bytPAD(2) As Byte
-        Dim soError As SocketError
-
-        bytPAD(0) = 6
-        bytPAD(1) = 6
-        bytPAD(2) = 6
 
         Do While (True)
-            soError = SocketError.Success
             Try
                 ' VB gives the array an upper bound, so it holds m_iMaxLonDatagrama + 1 bytes
                 ' (1051 by default). On Windows a longer datagram makes Receive throw, which ends
