@@ -120,14 +120,13 @@ Friend Class DataFIFO
 
         Dim iNumCmd As Integer
         Dim iPos As Integer
-        Dim n As Integer = iNumNode
 
         ' When the queue is full the frame is dropped and 0 is returned, a value a successful call
         ' never gives.
-        If m_oNodes(n).m_iNumCmd < m_iMaxCmd Then 'Hi ha FIFO
+        If m_oNodes(iNumNode).m_iNumCmd < m_iMaxCmd Then 'Hi ha FIFO
             ' Slots 1..MaxCmd form a ring and slot 0 is never used. Example with MaxCmd=4,
             ' IndexCmd=3, NumCmd=2: ((3+2-1) Mod 4)+1 = 1, so the tail wraps to slot 1.
-            iPos = ((m_oNodes(n).m_iIndexCmd + m_oNodes(n).m_iNumCmd - 1) Mod m_iMaxCmd) + 1
+            iPos = ((m_oNodes(iNumNode).m_iIndexCmd + m_oNodes(iNumNode).m_iNumCmd - 1) Mod m_iMaxCmd) + 1
 
             ' Label 0 asks for a new one. Generated labels are 1..127, so 0 never clashes with
             ' one. The chosen label goes back to the caller through iLabel.
@@ -135,21 +134,21 @@ Friend Class DataFIFO
                 iLabel = CByte(GenNewLabel())
             End If
 
-            m_oNodes(n).m_iNumCmd = m_oNodes(n).m_iNumCmd + 1
-            m_oNodes(n).m_iLabel(iPos) = iLabel
-            m_oNodes(n).m_sTxData(iPos) = sTxTrama
-            m_oNodes(n).m_sTxETB(iPos) = sETB
-            m_oNodes(n).m_iTxGroup(iPos) = iGroup
-            m_oNodes(n).m_bTxRetry(iPos) = bRetry
+            m_oNodes(iNumNode).m_iNumCmd = m_oNodes(iNumNode).m_iNumCmd + 1
+            m_oNodes(iNumNode).m_iLabel(iPos) = iLabel
+            m_oNodes(iNumNode).m_sTxData(iPos) = sTxTrama
+            m_oNodes(iNumNode).m_sTxETB(iPos) = sETB
+            m_oNodes(iNumNode).m_iTxGroup(iPos) = iGroup
+            m_oNodes(iNumNode).m_bTxRetry(iPos) = bRetry
             ' The timeout is copied per frame here, so changing m_iParRetryTOut later leaves
             ' queued frames alone. Both 0 and &HFF mean the default.
-            m_oNodes(n).m_iTxTOut(iPos) = m_iParRetryTOut
+            m_oNodes(iNumNode).m_iTxTOut(iPos) = m_iParRetryTOut
 
             If (iTOut <> &H0) And (iTOut <> &HFF) Then
-                m_oNodes(n).m_iTxTOut(iPos) = iTOut
+                m_oNodes(iNumNode).m_iTxTOut(iPos) = iTOut
             End If
 
-            iNumCmd = m_oNodes(n).m_iNumCmd
+            iNumCmd = m_oNodes(iNumNode).m_iNumCmd
 
 
         Else
@@ -187,16 +186,15 @@ Friend Class DataFIFO
     Public Function FIFO_Event(ByVal iNumNode As Integer, ByVal iGroup As Integer, Optional ByRef iLabel As Byte = 0) As Boolean
 
         Dim bTramaOK As Boolean = False
-        Dim n As Integer = iNumNode
 
         ' With nothing queued, no reply or delay belongs to a frame.
-        If m_oNodes(n).m_iNumCmd = 0 Then Return False
+        If m_oNodes(iNumNode).m_iNumCmd = 0 Then Return False
 
         ' Groups 0, 254 and 255 count as the reply to the head frame, whatever group it was sent
         ' with.
-        If (iGroup = m_oNodes(n).m_iTxGroup(m_oNodes(n).m_iIndexCmd)) Or (iGroup = 0) Or (iGroup = 254) Or (iGroup = 255) Then 'La trama esta demanada
-            m_oNodes(n).m_iTimeOut = 0
-            iLabel = m_oNodes(n).m_iLabel(m_oNodes(n).m_iIndexCmd)
+        If (iGroup = m_oNodes(iNumNode).m_iTxGroup(m_oNodes(iNumNode).m_iIndexCmd)) Or (iGroup = 0) Or (iGroup = 254) Or (iGroup = 255) Then 'La trama esta demanada
+            m_oNodes(iNumNode).m_iTimeOut = 0
+            iLabel = m_oNodes(iNumNode).m_iLabel(m_oNodes(iNumNode).m_iIndexCmd)
             If FIFO_OUT(iNumNode) <> 0 Then
                 FIFO_Send(iNumNode)
             End If
@@ -236,13 +234,12 @@ Friend Class DataFIFO
     ''' <returns>Numero de trames pendents d'enviar al FIFO</returns>
     Private Function FIFO_OUT(ByVal iNumNode As Integer) As Integer
 
-        Dim n As Integer = iNumNode
-        If m_oNodes(n).m_iNumCmd > 0 Then
+        If m_oNodes(iNumNode).m_iNumCmd > 0 Then
             ' The head wraps within 1..MaxCmd just as the tail does.
-            m_oNodes(n).m_iIndexCmd = (m_oNodes(n).m_iIndexCmd Mod m_iMaxCmd) + 1
-            m_oNodes(n).m_iNumCmd = m_oNodes(n).m_iNumCmd - 1  'Corregeix la longitut del FIFO
+            m_oNodes(iNumNode).m_iIndexCmd = (m_oNodes(iNumNode).m_iIndexCmd Mod m_iMaxCmd) + 1
+            m_oNodes(iNumNode).m_iNumCmd = m_oNodes(iNumNode).m_iNumCmd - 1  'Corregeix la longitut del FIFO
         End If
-        Return m_oNodes(n).m_iNumCmd
+        Return m_oNodes(iNumNode).m_iNumCmd
 
     End Function
 
@@ -251,10 +248,9 @@ Friend Class DataFIFO
     ''' </summary>
     ''' <param name="iNumNode">Numero de node [0..Nodes-1]</param>
     Private Function FIFO_Send(ByVal iNumNode As Integer) As Byte
-        Dim n As Integer = iNumNode
-        If (m_oNodes(n).m_iNumCmd > 0) Then
+        If (m_oNodes(iNumNode).m_iNumCmd > 0) Then
             ' Retries restart only for a new head. FIFO_ReSend keeps the count.
-            m_oNodes(n).m_iNumRetry = 0
+            m_oNodes(iNumNode).m_iNumRetry = 0
             FIFO_ReSend(iNumNode)
         End If
     End Function
@@ -265,13 +261,12 @@ Friend Class DataFIFO
     ''' </summary>
     ''' <param name="iNumNode">Numero de node [0..Nodes-1]</param>
     Private Function FIFO_ReSend(ByVal iNumNode As Integer) As Byte
-        Dim n As Integer = iNumNode
-        If (m_oNodes(n).m_iNumCmd > 0) Then
+        If (m_oNodes(iNumNode).m_iNumCmd > 0) Then
             ' The timeout is armed before EnviaTrama is raised. A reply handled inside that event
             ' clears it, and arming it afterwards would overwrite that.
-            m_oNodes(n).m_iTimeOut = m_oNodes(n).m_iTxTOut(m_oNodes(n).m_iIndexCmd)
+            m_oNodes(iNumNode).m_iTimeOut = m_oNodes(iNumNode).m_iTxTOut(m_oNodes(iNumNode).m_iIndexCmd)
 
-            RaiseEvent EnviaTrama(iNumNode, m_oNodes(n).m_sTxData(m_oNodes(n).m_iIndexCmd), m_oNodes(n).m_sTxETB(m_oNodes(n).m_iIndexCmd))
+            RaiseEvent EnviaTrama(iNumNode, m_oNodes(iNumNode).m_sTxData(m_oNodes(iNumNode).m_iIndexCmd), m_oNodes(iNumNode).m_sTxETB(m_oNodes(iNumNode).m_iIndexCmd))
         End If
     End Function
 
