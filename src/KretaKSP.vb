@@ -280,13 +280,11 @@ Public Class KretaKSP
     'envío de una trama
     Private Function GCR_Send(ByVal iNumNode As Integer, ByVal sGCR As String, ByVal sETB As String, ByRef iLabel As Byte, ByVal iTOut As Byte) As Byte
         Dim bGet_ETB As Boolean
-        Dim uiRes As Byte
         Dim iResCode As Integer
 
         If m_oKSPctl1.IsOpen = False Then
             Return 1
         End If
-        uiRes = 0
         ' The first three characters give the result code plus 1100. For example, "123ABC" gives
         ' 1223, and non-numeric text gives 1100.
         iResCode = CInt(Val(Left$(sGCR, 3)) + 1100)
@@ -296,9 +294,9 @@ Public Class KretaKSP
         If iTOut = 0 Then
             bGet_ETB = False
         End If
-        ' A rejected FIFO entry is reported with FIFO_NUM_COMMAND (10) as the error code.
+        ' A rejected FIFO entry is reported with 10 as the error code.
         If m_oDataFIFO.FIFO_IN(iNumNode, iResCode, True, sGCR, sETB, iLabel, iTOut) = 0 Then
-            Return FIFO_NUM_COMMAND
+            Return 10
         End If
         Return 0
     End Function
@@ -306,7 +304,7 @@ Public Class KretaKSP
     'procesa los datos recibidos de un nodo Kreta o el resultado de un envío de trama GCR
     Private Function GCR_Event(ByVal iNumNode As Integer, ByRef sGCR As String, ByRef sETB As String) As Boolean
         Dim iResCode As Integer
-        Dim iRes As Byte
+        Dim iLabel As Byte
 
         GCR_Event = False
         ' The answer side uses an offset of 1000, so "123ABC" gives 1123. ERROR and TIMEOUT ignore
@@ -315,23 +313,23 @@ Public Class KretaKSP
         Select Case sGCR
             Case "ERROR"
                 ' error en la ejecución de la orden
-                m_oDataFIFO.FIFO_Event(iNumNode, 254, iRes)   'borrar todas las tramas
-                RaiseEvent AnsError(arrNode(iNumNode).uiAppId, arrNode(iNumNode).uiNodeId, iRes)
+                m_oDataFIFO.FIFO_Event(iNumNode, 254, iLabel)   'borrar todas las tramas
+                RaiseEvent AnsError(arrNode(iNumNode).uiAppId, arrNode(iNumNode).uiNodeId, iLabel)
                 GCR_Event = True
 
             Case "TIMEOUT"
                 ' timeout en la ejecución de la orden
-                m_oDataFIFO.FIFO_Event(iNumNode, 255, iRes)
-                RaiseEvent AnsTimeOut(arrNode(iNumNode).uiAppId, arrNode(iNumNode).uiNodeId, iRes)
+                m_oDataFIFO.FIFO_Event(iNumNode, 255, iLabel)
+                RaiseEvent AnsTimeOut(arrNode(iNumNode).uiAppId, arrNode(iNumNode).uiNodeId, iLabel)
                 GCR_Event = True
 
             Case Else
-                m_oDataFIFO.FIFO_Event(iNumNode, iResCode, iRes)      'elimina la trama ejecutada de la fifo
+                m_oDataFIFO.FIFO_Event(iNumNode, iResCode, iLabel)      'elimina la trama ejecutada de la fifo
                 ' A nonzero label means the FIFO matched this frame to a pending command. Zero
                 ' means no pending command was matched.
-                If iRes <> 0 Then
+                If iLabel <> 0 Then
                     'respuesta a un envio de trama GCR
-                    RaiseEvent AnsSendGCR(arrNode(iNumNode).uiAppId, arrNode(iNumNode).uiNodeId, sGCR, sETB, iRes)
+                    RaiseEvent AnsSendGCR(arrNode(iNumNode).uiAppId, arrNode(iNumNode).uiNodeId, sGCR, sETB, iLabel)
                 Else
                     RaiseEvent OnSendGCR(arrNode(iNumNode).uiAppId, arrNode(iNumNode).uiNodeId, sGCR, sETB)
                 End If
@@ -355,7 +353,7 @@ Public Class KretaKSP
     'check userid
     Private Function ChkUserId(ByVal sUserId As String) As Boolean
         ChkUserId = True
-        If KLib.ChkHexString(sUserId, FIFO_NUM_COMMAND) = False Then
+        If KLib.ChkHexString(sUserId, 10) = False Then
             ChkUserId = False
         ElseIf sUserId = "FFFFFFFFFF" Then
             ChkUserId = False
@@ -401,16 +399,14 @@ Public Class KretaKSP
     Private Sub RebTrama(ByVal uiAppId As Byte, ByVal uiNodeId As Byte, ByRef sGCR As String, ByRef sETB As String)
 
         Dim iNumNode As Integer
-        Dim byEvent As Byte
 
         'se busca NODO
         iNumNode = SearchNode(uiAppId, uiNodeId)
-        byEvent = 0 'no es un evento del nodo, es un mensaje de la trama
 
         ' procesa los mensajes recibidos en función del tipo de participación que tiene el nodo
         Select Case arrNode(iNumNode).uiHardType
             Case HARD_KRETA 'Kreta
-                byEvent = GCR_Event(iNumNode, sGCR, sETB)
+                GCR_Event(iNumNode, sGCR, sETB)
         End Select
 
     End Sub

@@ -435,13 +435,13 @@ Public NotInheritable Class KretaNet
     ''' Clearing the client and the port type lets a later Open call succeed after the remote side
     ''' closes.
     ''' </summary>
-    Private Sub m_oTCPSocket_TCPClose() Handles m_oClientTCP.TCPClose
+    Private Sub m_oClientTCP_TCPClose() Handles m_oClientTCP.TCPClose
 		m_oClientTCP=nothing
         m_iPortType = PORT_NONE
 		RaiseEvent TCPClose()
 	End Sub
 
-	Private Sub m_oTCPSocket_TCPError(ByVal Number As Integer, ByVal Description As String) Handles m_oClientTCP.TCPError
+	Private Sub m_oClientTCP_TCPError(ByVal Number As Integer, ByVal Description As String) Handles m_oClientTCP.TCPError
 		RaiseEvent TCPError(Number, Description)
 	End Sub
 
@@ -511,12 +511,9 @@ Public NotInheritable Class KretaNet
 	End Sub
 
 	Private Sub RebTrama(ByRef sGCR As String, ByRef sETB As String)
-		dim bytData as byte
-		bytData =0
-
 		Select Case arrNode.bytHard
 			Case HARD_KRETA
-				bytData = CByte(GCR_Event(sGCR, sETB))
+				GCR_Event(sGCR, sETB)
 		End Select
 	End Sub
 
@@ -623,15 +620,15 @@ Public NotInheritable Class KretaNet
 				' Text answers "ERROR" and "TIMEOUT" map to FIFO codes 254 and 255. iLabel starts
 				' at 0 and is raised as FIFO_Event leaves it.
 				m_oDataFIFO.FIFO_Event(NUM_NODE, 254, iLabel)
-				RaiseEvent AnsError(CByte(iLabel))
+				RaiseEvent AnsError(iLabel)
 				bCorrecto = True
 			Case "TIMEOUT"
 				m_oDataFIFO.FIFO_Event(NUM_NODE, 255, iLabel)
-				RaiseEvent AnsTimeOut(CByte(iLabel))
+				RaiseEvent AnsTimeOut(iLabel)
 				bCorrecto = True
 			Case Else
 				m_oDataFIFO.FIFO_Event(NUM_NODE, iNum, iLabel)
-				RaiseEvent AnsSendGCR(sGCR, sETB, CByte(iLabel))
+				RaiseEvent AnsSendGCR(sGCR, sETB, iLabel)
 				bCorrecto = True
 		End Select
 		Return bCorrecto
