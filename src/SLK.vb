@@ -38,7 +38,7 @@ Public Class SLK
     End Structure
 
     Private arrNode As ParamNode
-    Private arrBlock(5) As ParamBlock
+    Private arrBlock(NUMBLOCKS) As ParamBlock
 
     Const SCAN As Byte = 1
     Const CFG As Byte = 2
@@ -244,16 +244,13 @@ Public Class SLK
         Dim iLarg As Integer
         Dim bytConfig As Byte
         Dim bHabil As Boolean
-        Dim sRet As Boolean
 
         bytRet = 0
         If arrNode.bytEstatGlobal(CFG) Then bytRet = 10
         bHabil = True
-        sRet = False
         ' A missing leading "3" is added, so callers may pass the config with or without it.
         If Mid$(sConfig, 1, 1) <> "3" Then
             sConfig = "3" & sConfig
-            sRet = True
         End If
         If bytRet = 0 Then
             Select Case Mid$(sConfig, 1, 5)
@@ -457,10 +454,6 @@ Public Class SLK
     ''' </summary>
     <MethodImpl(MethodImplOptions.Synchronized)>
     Private Sub m_oClientUDP_DataReceived(ByVal sData As String) Handles m_oClientUDP.DataReceived
-        Dim iLen As Long
-
-        iLen = Len(sData)
-
         If Len(sData) = 100 Then
             If SCAN_Event(sData) Then Exit Sub
             If CFG_Event(sData) Then Exit Sub
