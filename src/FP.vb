@@ -77,7 +77,7 @@ Public Module FP
     Public Function FPTX1_BuildStream(ByVal insHL As String, ByVal DataHL As String, ByRef StreamLL As String) As Boolean
         'FP !!
         '=====================================================================================
-        Dim f1, i As Integer
+        Dim payloadLen, i As Integer
         ' Turns a command code and its hex argument text into a ready-to-send frame. It returns
         ' True with StreamLL filled when insHL is known and DataHL fits that command's rules;
         ' otherwise it returns False with StreamLL empty. FDA codes are two hex chars and FIM
@@ -462,8 +462,8 @@ Public Module FP
                     strNormal += Mid(DataHL, 3, 2)
                     strNormal += Mid(DataHL, 5, 4)
                     strNormal += Mid(DataHL, 9, 4)
-                    f1 = Val(Len(DataHL) - 12) / 2
-                    strData = Hex(f1)
+                    payloadLen = (Len(DataHL) - 12) / 2
+                    strData = Hex(payloadLen)
                     While Len(strData) < 8
                         strData = "0" & strData
                     End While
@@ -528,8 +528,8 @@ Public Module FP
                         DataHL = Mid(DataHL, 9)
                         ' The length field counts the bytes left after param1. For example, 20 hex
                         ' chars give 10, written as "0000000A".
-                        f1 = Val(Len(DataHL)) / 2
-                        strData = Hex(f1)
+                        payloadLen = Len(DataHL) / 2
+                        strData = Hex(payloadLen)
                         While Len(strData) < 8
                             strData = "0" & strData
                         End While
@@ -561,8 +561,8 @@ Public Module FP
                         strNormal += "00000013"
                         strNormal += "00000000"
                         strNormal += "00000000"
-                        f1 = (Val(Len(DataHL) - 0)) / 2
-                        strData = Hex(f1)
+                        payloadLen = Len(DataHL) / 2
+                        strData = Hex(payloadLen)
                         While Len(strData) < 8
                             strData = "0" & strData
                         End While
@@ -581,8 +581,8 @@ Public Module FP
                     strNormal += "00000015"
                     strNormal += "00000000"
                     strNormal += "00000000"
-                    f1 = (Val(Len(DataHL) - 0)) / 2
-                    strData = Hex(f1)
+                    payloadLen = Len(DataHL) / 2
+                    strData = Hex(payloadLen)
                     While Len(strData) < 8
                         strData = "0" & strData
                     End While
@@ -600,8 +600,8 @@ Public Module FP
                     ' The HD form differs only in param1 = 1; the command code stays 15.
                     strNormal += "00000001"
                     strNormal += "00000000"
-                    f1 = (Val(Len(DataHL) - 0)) / 2
-                    strData = Hex(f1)
+                    payloadLen = Len(DataHL) / 2
+                    strData = Hex(payloadLen)
                     While Len(strData) < 8
                         strData = "0" & strData
                     End While
@@ -645,8 +645,8 @@ Public Module FP
                         strNormal += "00000022"
                         strNormal += "00000000"
                         strNormal += "00000000"
-                        f1 = (Val(Len(DataHL) - 0)) / 2
-                        strData = Hex(f1)
+                        payloadLen = Len(DataHL) / 2
+                        strData = Hex(payloadLen)
                         While Len(strData) < 8
                             strData = "0" & strData
                         End While
@@ -680,8 +680,8 @@ Public Module FP
                         strNormal += "00000024"
                         strNormal += Mid(DataHL, 1, 8)
                         strNormal += "00000000"
-                        f1 = (Val(Len(DataHL) - 8)) / 2
-                        strData = Hex(f1)
+                        payloadLen = (Len(DataHL) - 8) / 2
+                        strData = Hex(payloadLen)
                         While Len(strData) < 8
                             strData = "0" & strData
                         End While
@@ -712,8 +712,8 @@ Public Module FP
                     strNormal += "00000027"
                     strNormal += "00000000"
                     strNormal += "00000000"
-                    f1 = (Val(Len(DataHL) - 0)) / 2
-                    strData = Hex(f1)
+                    payloadLen = Len(DataHL) / 2
+                    strData = Hex(payloadLen)
                     While Len(strData) < 8
                         strData = "0" & strData
                     End While
@@ -946,7 +946,7 @@ Public Module FP
                     strNormal += "00000065"
                     strNormal += "00000000"
                     strNormal += "00000000"
-                    i = (Val(Len(DataHL) - 0)) / 2
+                    i = Len(DataHL) / 2
                     strData = Hex(i)
                     While Len(strData) < 8
                         strData = "0" & strData
@@ -983,7 +983,7 @@ Public Module FP
                         strNormal += "00000001"
                         strNormal += Mid(DataHL, 1, 8)
                         DataHL = Mid(DataHL, 9)
-                        i = (Len(DataHL) - 0) / 2
+                        i = Len(DataHL) / 2
                         strData = Hex(i)
                         While Len(strData) < 8
                             strData = "0" & strData
@@ -998,7 +998,7 @@ Public Module FP
                         strNormal += "00000035"
                         strNormal += "00000001"
                         strNormal += "00000000"
-                        i = (Len(DataHL) - 0) / 2
+                        i = Len(DataHL) / 2
                         strData = Hex(i)
                         While Len(strData) < 8
                             strData = "0" & strData
@@ -1020,7 +1020,7 @@ Public Module FP
                     strNormal += Mid(DataHL, 1, 8)
                     strNormal += Mid(DataHL, 9, 8)
                     strNormal += Mid(DataHL, 17, 8)
-                    i = (Val(Len(DataHL) - 24)) / 2
+                    i = (Len(DataHL) - 24) / 2
                     strData = Hex(i)
                     While Len(strData) < 8
                         strData = "0" & strData
@@ -1092,7 +1092,7 @@ Public Module FP
     Private Sub FPTX_FDAStreamML2StreamLL(ByVal StreamML As String, ByRef StreamLL As String)
 
         Dim i As Integer
-        Dim ip As Integer
+        Dim payloadLen As Integer
         ' Indexes 1 to 12 are used and index 0 stays empty, so each index equals the 1-based byte
         ' position in the frame.
         Dim section() As Byte = New Byte(12) {}
@@ -1136,10 +1136,10 @@ Public Module FP
 
         ' Only the low two bytes of the length field decide how many payload bytes are copied, so
         ' at most 65535 payload bytes go out. The receiver checks the same two bytes.
-        ip = 256 * section(8) + section(7)
+        payloadLen = 256 * section(8) + section(7)
         i = 1
 
-        Do While i <= ip
+        Do While i <= payloadLen
             ' Payload hex starts right after the 22 header chars.
             StreamLL = StreamLL & Chr(Val("&H" & Mid(StreamML, 23 + (i - 1) * 2, 2)))
             i = i + 1
@@ -1156,8 +1156,8 @@ Public Module FP
     ''' </summary>
     Private Sub FPTX_FIMStreamML2StreamLL(ByVal StreamML As String, ByRef StreamLL As String)
 
-        Dim i, i2, chk As Long
-        Dim i5 As Long
+        Dim i, payloadLen, chk As Long
+        Dim payloadSum As Long
         Dim part3, part2, part1 As Long
         Dim section(25) As Byte
 
@@ -1215,10 +1215,10 @@ Public Module FP
         part2 = section(15) * 256
         part2 = part2 * 256
         part1 = section(16) * 256
-        i2 = part3 + part2 + part1 + section(17)
+        payloadLen = part3 + part2 + part1 + section(17)
 
         i = 1
-        Do While i <= i2
+        Do While i <= payloadLen
             ' Payload hex starts after the 40 header chars.
             StreamLL = StreamLL & Chr(Val("&H" & Mid(StreamML, 41 + (i - 1) * 2, 2)))
             i = i + 1
@@ -1226,20 +1226,20 @@ Public Module FP
 
         ' No payload checksum is sent for an empty payload, so the receiver expects exactly 25
         ' bytes for such replies.
-        If (i2 <> 0) Then
-            i5 = 0
+        If (payloadLen <> 0) Then
+            payloadSum = 0
             i = 1
-            Do While i <= i2
-                i5 = i5 + (Val("&H" & Mid(StreamML, 41 + (i - 1) * 2, 2)))
+            Do While i <= payloadLen
+                payloadSum = payloadSum + (Val("&H" & Mid(StreamML, 41 + (i - 1) * 2, 2)))
                 i = i + 1
             Loop
 
             ' The payload checksum is the plain sum of the payload bytes, sent high byte first
             ' like the header checksum. For example, payload 01 FF gives 00 00 01 00.
-            StreamLL = StreamLL & Chr((i5 \ 256 \ 256 \ 256) Mod 256)
-            StreamLL = StreamLL & Chr((i5 \ 256 \ 256) Mod 256)
-            StreamLL = StreamLL & Chr((i5 \ 256) Mod 256)
-            StreamLL = StreamLL & Chr((i5) Mod 256)
+            StreamLL = StreamLL & Chr((payloadSum \ 256 \ 256 \ 256) Mod 256)
+            StreamLL = StreamLL & Chr((payloadSum \ 256 \ 256) Mod 256)
+            StreamLL = StreamLL & Chr((payloadSum \ 256) Mod 256)
+            StreamLL = StreamLL & Chr((payloadSum) Mod 256)
         End If
 
     End Sub
@@ -1254,7 +1254,7 @@ Public Module FP
         Dim chk As Boolean
         Dim section(12) As Byte
         Dim chk1, i As Integer
-        Dim ins, phoneSum As Integer
+        Dim ins, payloadLen As Integer
 
         '---------
         chk = True
@@ -1597,8 +1597,8 @@ Public Module FP
                 DataHL = DataHL & b2h(section(2))
                 DataHL = DataHL & b2h(section(3)) & b2h(section(4))
                 DataHL = DataHL & b2h(section(5)) & b2h(section(6))
-                phoneSum = Val("&H" & b2h(section(9)) & b2h(section(10)))
-                For i = 1 To phoneSum
+                payloadLen = Val("&H" & b2h(section(9)) & b2h(section(10)))
+                For i = 1 To payloadLen
                     DataHL = DataHL & b2h(Asc(Mid(StreamLL, 12 + i, 1)))
                 Next i
 
@@ -1634,9 +1634,9 @@ Public Module FP
 
         Dim chk As Boolean
         Dim section(25) As Byte
-        Dim chk1, chk2, i, i4 As Long
+        Dim chk1, chk2, i, payloadSumPos As Long
         Dim sum As Long
-        Dim i2, i3 As Long
+        Dim ins, payloadLen As Long
         Dim part3, part2, part1 As Long
         Dim strTemp As String
 
@@ -1696,7 +1696,7 @@ Public Module FP
                 part2 = section(15) * 256
                 part2 = part2 * 256
                 part1 = section(16) * 256
-                i3 = part3 + part2 + part1 + section(17)
+                payloadLen = part3 + part2 + part1 + section(17)
 
                 part3 = section(22) * 256
                 part3 = part3 * 256
@@ -1706,14 +1706,14 @@ Public Module FP
                 part1 = section(24) * 256
                 sum = part3 + part2 + part1 + section(25)
 
-                If i3 <> 0 Then
+                If payloadLen <> 0 Then
 
                     ' For example, a 10-byte payload makes the frame 25 + 10 + 4 = 39 bytes.
-                    If (Not Len(StreamLL) = 25 + i3 + 4) Or (Not sum = chk2) Then
+                    If (Not Len(StreamLL) = 25 + payloadLen + 4) Or (Not sum = chk2) Then
                         chk = False
                     End If
 
-                ElseIf i3 = 0 Then
+                ElseIf payloadLen = 0 Then
 
                     If (Not Len(StreamLL) = 25) Or (Not sum = chk2) Then
                         chk = False
@@ -1725,27 +1725,27 @@ Public Module FP
 
         End If
 
-        ' i3 is still 0 when the header was rejected early. The payload sum is therefore only
-        ' checked for frames whose header passed.
-        If i3 <> 0 Then
+        ' payloadLen is still 0 when the header was rejected early. The payload sum is therefore
+        ' only checked for frames whose header passed.
+        If payloadLen <> 0 Then
 
             If chk = True Then
 
                 chk1 = 0
-                For i = 1 To i3
+                For i = 1 To payloadLen
                     chk1 = chk1 + (Asc(Mid(StreamLL, 25 + i, 1)))
                 Next
 
-                ' The payload sum sits in the last four bytes, positions 26 + i3 to 29 + i3, high
-                ' byte first.
-                i4 = 25 + i3 + 4 - 3
-                part3 = (Asc(Mid(StreamLL, i4, 1))) * 256
+                ' The payload sum sits in the last four bytes, positions 26 + payloadLen to 29 +
+                ' payloadLen, high byte first.
+                payloadSumPos = 25 + payloadLen + 4 - 3
+                part3 = (Asc(Mid(StreamLL, payloadSumPos, 1))) * 256
                 part3 = part3 * 256
                 part3 = part3 * 256
-                part2 = (Asc(Mid(StreamLL, i4 + 1, 1))) * 256
+                part2 = (Asc(Mid(StreamLL, payloadSumPos + 1, 1))) * 256
                 part2 = part2 * 256
-                part1 = (Asc(Mid(StreamLL, i4 + 2, 1))) * 256
-                chk2 = part3 + part2 + part1 + Asc(Mid(StreamLL, i4 + 3, 1))
+                part1 = (Asc(Mid(StreamLL, payloadSumPos + 2, 1))) * 256
+                chk2 = part3 + part2 + part1 + Asc(Mid(StreamLL, payloadSumPos + 3, 1))
                 If (Not chk2 = chk1) Then
                     chk = False
                 End If
@@ -1762,12 +1762,12 @@ Public Module FP
             part2 = section(3) * 256
             part2 = part2 * 256
             part1 = section(4) * 256
-            i2 = part3 + part2 + part1 + section(5)
+            ins = part3 + part2 + part1 + section(5)
 
             ' Replies are matched by the command code echoed in bytes 2 to 5. FIM15HD and FIM16HD
             ' send codes 15 and 16 like the plain forms, so their replies come back under the
             ' plain names.
-            Select Case i2
+            Select Case ins
 
                 Case &H1
                     insHL = strINSFP_FIM_R_CONNECTION
@@ -1834,7 +1834,7 @@ Public Module FP
                         ElseIf Len(StreamLL) = 39 Or Len(StreamLL) = 40 Then
                             DataHL = DataHL & b2h(section(6)) & b2h(section(7)) & b2h(section(8)) & b2h(section(9))
                             strTemp = ""
-                            For i = 1 To i3
+                            For i = 1 To payloadLen
                                 strTemp = strTemp & b2h(Asc(Mid(StreamLL, 25 + i, 1)))
                             Next
                             DataHL = DataHL & strTemp
@@ -1854,7 +1854,7 @@ Public Module FP
                         ElseIf Len(StreamLL) = 39 Or Len(StreamLL) = 40 Then
                             DataHL = DataHL & b2h(section(6)) & b2h(section(7)) & b2h(section(8)) & b2h(section(9))
                             strTemp = ""
-                            For i = 1 To i3
+                            For i = 1 To payloadLen
                                 strTemp = strTemp & b2h(Asc(Mid(StreamLL, 25 + i, 1)))
                             Next
                             DataHL = DataHL & strTemp
@@ -1886,14 +1886,14 @@ Public Module FP
                         ElseIf Len(StreamLL) = 429 Then
                             DataHL = DataHL & b2h(section(6)) & b2h(section(7)) & b2h(section(8)) & b2h(section(9))
                             strTemp = ""
-                            For i = 1 To i3
+                            For i = 1 To payloadLen
                                 strTemp = strTemp & b2h(Asc(Mid(StreamLL, 25 + i, 1)))
                             Next
                             DataHL = DataHL & strTemp
                         ElseIf Len(StreamLL) = 433 Then
                             DataHL = DataHL & b2h(section(6)) & b2h(section(7)) & b2h(section(8)) & b2h(section(9))
                             strTemp = ""
-                            For i = 1 To i3
+                            For i = 1 To payloadLen
                                 strTemp = strTemp & b2h(Asc(Mid(StreamLL, 25 + i, 1)))
                             Next
                             DataHL = DataHL & strTemp
@@ -1976,7 +1976,7 @@ Public Module FP
                         ElseIf Len(StreamLL) > 25 Then
                             DataHL = DataHL & b2h(section(6)) & b2h(section(7)) & b2h(section(8)) & b2h(section(9))
                             strTemp = ""
-                            For i = 1 To i3
+                            For i = 1 To payloadLen
                                 strTemp = strTemp & b2h(Asc(Mid(StreamLL, 25 + i, 1)))
                             Next
                             DataHL = DataHL & strTemp
@@ -2024,7 +2024,7 @@ Public Module FP
                         ElseIf Len(StreamLL) > 25 Then
                             DataHL = DataHL & b2h(section(6)) & b2h(section(7)) & b2h(section(8)) & b2h(section(9))
                             strTemp = ""
-                            For i = 1 To i3
+                            For i = 1 To payloadLen
                                 strTemp = strTemp & b2h(Asc(Mid(StreamLL, 25 + i, 1)))
                             Next
                             DataHL = DataHL & strTemp
@@ -2186,7 +2186,7 @@ Public Module FP
                         ElseIf Len(StreamLL) > 25 Then
                             DataHL = DataHL & b2h(section(6)) & b2h(section(7)) & b2h(section(8)) & b2h(section(9))
                             strTemp = ""
-                            For i = 1 To i3
+                            For i = 1 To payloadLen
                                 strTemp = strTemp & b2h(Asc(Mid(StreamLL, 25 + i, 1)))
                             Next
                             DataHL = DataHL & strTemp
@@ -2226,7 +2226,7 @@ Public Module FP
                             DataHL = DataHL & b2h(section(10)) & b2h(section(11)) & b2h(section(12)) & b2h(section(13))
 
                             strTemp = ""
-                            For i = 1 To i3
+                            For i = 1 To payloadLen
                                 strTemp = strTemp & b2h(Asc(Mid(StreamLL, 25 + i, 1)))
                             Next
                             DataHL = DataHL & strTemp
