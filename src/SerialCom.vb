@@ -81,26 +81,25 @@ Public Class SerialCom
 
  Private Function SetComConfig(ByVal sParam As String) As Byte
    Dim sStr1 As String, sStr2 As String
-   Dim iLen1 As Integer, iLen2 As Integer, iLen3 As Integer, iLen4 As Integer
+   Dim iComma1 As Integer, iComma2 As Integer, iComma3 As Integer, iComma4 As Integer
 
    ' If a property setter throws, the empty Catch leaves this 255 as the result.
    SetComConfig = 255 'No OK
    Try
-     iLen1 = InStr(1, sParam, ",")
-     iLen2 = InStr(iLen1 + 1, sParam, ",")
-     iLen3 = InStr(iLen2 + 1, sParam, ",")
-     iLen4 = InStr(iLen3 + 1, sParam, ",")
+     iComma1 = InStr(1, sParam, ",")
+     iComma2 = InStr(iComma1 + 1, sParam, ",")
+     iComma3 = InStr(iComma2 + 1, sParam, ",")
+     iComma4 = InStr(iComma3 + 1, sParam, ",")
      ' The settings string needs four commas in order, such as "1,9600,n,8,1", which gives
      ' COM1, 9600 baud, no parity, 8 data bits and one stop bit. A missing comma makes InStr
      ' return 0, so the order test fails and 252 is returned.
-     If iLen1 < iLen2 And iLen2 < iLen3 And iLen3 < iLen4 Then
-       sStr1 = Mid$(sParam, 1, iLen2 - 1)
-       m_oSerial.PortName = "COM" & Mid$(sParam, 1, iLen1 - 1)
-       sStr1 = Mid$(sParam, iLen1 + 1, iLen2 - iLen1 - 1)
+     If iComma1 < iComma2 And iComma2 < iComma3 And iComma3 < iComma4 Then
+       m_oSerial.PortName = "COM" & Mid$(sParam, 1, iComma1 - 1)
+       sStr1 = Mid$(sParam, iComma1 + 1, iComma2 - iComma1 - 1)
        m_oSerial.BaudRate = Val(sStr1)
        ' Only the first letter is read, and it must be lower case. Any other letter falls back
        ' to no parity.
-       sStr2 = Mid$(sParam, iLen2 + 1, 1)
+       sStr2 = Mid$(sParam, iComma2 + 1, 1)
        If sStr2 = "n" Then
          m_oSerial.Parity = Parity.None
        ElseIf sStr2 = "e" Then
@@ -116,11 +115,11 @@ Public Class SerialCom
        End If
 
        ' Only one character is read, so data bits must be a single digit.
-       sStr1 = Mid$(sParam, iLen3 + 1, 1)
+       sStr1 = Mid$(sParam, iComma3 + 1, 1)
        m_oSerial.DataBits = Val(sStr1)
        ' Stop bits take the rest of the string, and "1.5" must match exactly. Other values fall
        ' back to one stop bit.
-       sStr2 = Mid$(sParam, iLen4 + 1)
+       sStr2 = Mid$(sParam, iComma4 + 1)
        If sStr2 = "0" Then
          m_oSerial.StopBits = StopBits.None
        ElseIf sStr2 = "1" Then
